@@ -100,7 +100,7 @@ Partial Public Class frmMain
     ''' Uses lower-case [server] and [database], unlike the Jet template's placeholders.
     ''' </summary>
     Public Function GetConStr() As String
-        Dim ConStr As String = CONSTR
+        Dim ConStr As String = frmMain.CONSTR
         ConStr = ConStr.Replace("[server]", txtDestSql.Text)
         ConStr = ConStr.Replace("[database]", txtDestDatabase.Text)
         Return ConStr
@@ -110,7 +110,7 @@ Partial Public Class frmMain
     ''' Same template as GetConStr, filled from the source server and database boxes instead.
     ''' </summary>
     Public Function GetSrcConStr() As String
-        Dim ConStr As String = CONSTR
+        Dim ConStr As String = frmMain.CONSTR
         ConStr = ConStr.Replace("[server]", txtSrcSql.Text)
         ConStr = ConStr.Replace("[database]", txtSrcDatabase.Text)
         Return ConStr

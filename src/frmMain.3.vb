@@ -470,7 +470,7 @@ Partial Public Class frmMain
 
         If cboApplication.Text = "TRACT" Then
             WriteLogEntry("Converting images and data for Tracts...")
-            ConvertTract(cnSrc, cnDest)
+            ConvertGrantorGranteeIndex(cnSrc, cnDest)
         End If
 
         If cboApplication.Text = "REAL" Then

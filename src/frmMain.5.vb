@@ -11,12 +11,12 @@ Partial Public Class frmMain
     ''' InstrumentType column and the date from the source RecordDate.
     ''' </summary>
     Sub ConvertOtherImages(ByVal conSrc As OleDbConnection, ByVal conDest As OleDbConnection)
-        Dim cmdTemp As New OleDb.OleDbCommand
-        Dim cmdTemp2 As New OleDb.OleDbCommand
-        Dim cmdSrc As New OleDb.OleDbCommand
-        Dim cmdConnectSource As New OleDb.OleDbCommand
-        Dim daTemp As OleDb.OleDbDataAdapter
-        Dim rdrTemp As OleDb.OleDbDataReader
+        Dim cmdTemp As New OleDbCommand
+        Dim cmdTemp2 As New OleDbCommand
+        Dim cmdSrc As New OleDbCommand
+        Dim cmdConnectSource As New OleDbCommand
+        Dim daTemp As OleDbDataAdapter
+        Dim rdrTemp As OleDbDataReader
         Dim dtTemp As DataTable
         Dim drTemp As DataRow
         Dim sTemp As String
@@ -57,7 +57,7 @@ Partial Public Class frmMain
         Dim iAnnObjID As Integer
         Dim iAnnOneImage As Integer
 
-        daTemp = New OleDb.OleDbDataAdapter
+        daTemp = New OleDbDataAdapter
 
         dtTemp = New DataTable
 
@@ -315,12 +315,12 @@ Partial Public Class frmMain
     ''' the destination database, so its later pages go to the same folder as its first.
     ''' </summary>
     Sub ConvertImages(ByVal conSrc As OleDbConnection, ByVal conDest As OleDbConnection)
-        Dim cmdTemp As New OleDb.OleDbCommand
-        Dim cmdTemp2 As New OleDb.OleDbCommand
-        Dim cmdSrc As New OleDb.OleDbCommand
-        Dim cmdConnectSource As New OleDb.OleDbCommand
-        Dim daTemp As OleDb.OleDbDataAdapter
-        Dim rdrTemp As OleDb.OleDbDataReader
+        Dim cmdTemp As New OleDbCommand
+        Dim cmdTemp2 As New OleDbCommand
+        Dim cmdSrc As New OleDbCommand
+        Dim cmdConnectSource As New OleDbCommand
+        Dim daTemp As OleDbDataAdapter
+        Dim rdrTemp As OleDbDataReader
         Dim dtTemp As DataTable
         Dim drTemp As DataRow
         Dim sTemp As String
@@ -367,7 +367,7 @@ Partial Public Class frmMain
         Dim sSchemaPath As String
         Dim iAnnID As Integer
 
-        daTemp = New OleDb.OleDbDataAdapter
+        daTemp = New OleDbDataAdapter
 
         dtTemp = New DataTable
 

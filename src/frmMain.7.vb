@@ -7,7 +7,7 @@ Imports System.Deployment.Application
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
-    Public Sub ConvertGrantorGranteeIndex(ByVal conSrc As System.Data.OleDb.OleDbConnection, ByVal condest As System.Data.OleDb.OleDbConnection)
+    Public Sub ConvertGrantorGranteeIndex(ByVal conSrc As OleDbConnection, ByVal condest As OleDbConnection)
 
         Dim cmdSrcDocs As New OleDbCommand
         Dim cmdSrcPages As New OleDbCommand

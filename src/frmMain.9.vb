@@ -48,6 +48,7 @@ Partial Public Class frmMain
         Dim sPathBase As String = ""
         Dim sDepartmentName As String = ""
         Dim sImageRelativePath As String = ""
+        Dim sSubFolder As String = ""
 
         ' A blank box falls back to path ID 1, and a non-numeric entry gives 0 through Val.
         If txtSrcImages.Text <> "" Then
