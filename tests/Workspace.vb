@@ -131,13 +131,15 @@ Public Class Workspace
     End Function
 
     ''' <summary>
-    ''' A .ano file laid out as AXAnnotations reads it: per label a start mark, an end mark, two
+    ''' A .ano file laid out as AXAnnotations reads it: per label a start mark, an end mark, five
     ''' bytes, type 1, X and Y, two bytes, the rotation in tenths, four bytes, the length and the text.
+    ''' (The end mark's zeros are ignorable in the culture-aware IndexOf, which so finds it at its
+    ''' first FF, three bytes on.)
     ''' </summary>
     Public Shared Sub MakeAno(file As String, ParamArray labels() As String)
         Dim data As New List(Of Byte)(Encoding.ASCII.GetBytes("ANO"))
         For Each label In labels
-            data.AddRange({&HFF, 1, 0, 0, 0, 7, 7, 0, 0, 0, &HFF, &HFF, 0, 0, 1, &H10, 2, &H20, 1, 0, 0, &H84, 3, 0, 0, 0, 0, CByte(label.Length)})
+            data.AddRange({&HFF, 1, 0, 0, 0, 7, 7, 0, 0, 0, &HFF, &HFF, 0, 0, 0, 0, 0, 1, &H10, 2, &H20, 1, 0, 0, &H84, 3, 0, 0, 0, 0, CByte(label.Length)})
             data.AddRange(Encoding.ASCII.GetBytes(label))
         Next
         Directory.CreateDirectory(Path.GetDirectoryName(file))
