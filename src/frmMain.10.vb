@@ -202,6 +202,7 @@ Partial Public Class frmMain
             sSQLStr = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iAnnotationPathID
             recImages.CommandText = sSQLStr
             sAnnotationPath = recImages.ExecuteScalar & "\0"
+            axConverter.AnnotationsPath = sAnnotationPath
 
             'Getting Existing Document Destination Path
             dtRecordDate = CDate(DateValue(dInstDate) & "")

@@ -313,6 +313,7 @@ NextDoc:
             datacmdSrcMeta.CommandText = sCmdText
             ' Annotation paths end in \0 with no image folder name, unlike image paths.
             sAnnSrcPath = datacmdSrcMeta.ExecuteScalar & "\0"
+            AnnManager.AnnotationsPath = sAnnSrcPath
 
             StartDate = DateValue(dPicklistDate) & ""
             ' "\\" in the format gives a literal backslash. A record date of 3/5/2021 gives

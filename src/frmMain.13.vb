@@ -226,6 +226,7 @@ Partial Public Class frmMain
             sqlQuery = ("SELECT path FROM xtender.ae_paths WHERE pathid = " & Dest_ID)
             scmdsrc.CommandText = sqlQuery
             DestPath = scmdsrc.ExecuteScalar & "\0"
+            annotations.AnnotationsPath = DestPath
 
             currDate = (DateValue(strField2) & "")
             ' The doubled backslashes become literal ones in the .NET date format. Department

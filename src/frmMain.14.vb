@@ -261,6 +261,7 @@ Partial Public Class frmMain
             sSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & nDestPathID
             cmdSrc3.CommandText = sSQL
             sDestPath = cmdSrc3.ExecuteScalar & "\0"
+            axannt.AnnotationsPath = sDestPath
 
             ' Determine the destination relative path
             dtRecord = DateValue(sRecordDate) & ""

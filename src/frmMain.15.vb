@@ -198,6 +198,7 @@ Partial Public Class frmMain
             sSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & MapIndexID
             src3.CommandText = sSQL
             AnnPath = src3.ExecuteScalar & "\0"
+            axa.AnnotationsPath = AnnPath
 
 
             Dim ModFolderName As Date = CDate(DateValue(ModDate) & "")

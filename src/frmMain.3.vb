@@ -521,12 +521,14 @@ Partial Public Class frmMain
             ConvertImages(cnDest, cnDest)
         End If
 
-        ' When mWarning is set, the log writer is not flushed or closed and no completion message
-        ' is shown.
+        ' When mWarning is set, no end entry is logged and no completion message is shown; the
+        ' log is closed either way, so the next run can open it again.
         If Not mWarning Then
             WriteLogEntry("End conversion [" & Now.ToShortDateString & " " & Now.ToLongTimeString & "]" & NewLine & NewLine)
-            mLogWriter.Flush()
-            mLogWriter.Close()
+        End If
+        mLogWriter.Flush()
+        mLogWriter.Close()
+        If Not mWarning Then
             UpdateStatus("Conversion complete!", True)
             MessageBox.Show("Done!")
         End If

@@ -306,6 +306,7 @@ Partial Public Class frmMain
             strFilename = "SELECT path FROM xtender.ae_paths WHERE pathid = " & intFolder2 'DirectoryName 
             ctlSrcImg2.CommandText = strFilename
             strOrigPath = ctlSrcImg2.ExecuteScalar() & "\0" 'DirectoryName 
+            axAnn.AnnotationsPath = strOrigPath
 
             ' Build the new destination folder
             dtCurDateTime = DateValue(strRecType) & ""

@@ -194,6 +194,7 @@ Partial Public Class frmMain
             sSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iDestImagePath
             cmdSrcPaths.CommandText = sSQL
             sDestPath1 = cmdSrcPaths.ExecuteScalar & "\0"
+            annconverter.AnnotationsPath = sDestPath1
 
             dtToday2 = DateValue(sDate) & ""
 

@@ -222,6 +222,7 @@ Partial Public Class frmMain
             sQuery = "SELECT path FROM xtender.ae_paths WHERE pathid = " & lAnnPath
             cmdSrc3.CommandText = sQuery
             sPathBase = CStr(cmdSrc3.ExecuteScalar() & "\0")
+            myAnnotations.AnnotationsPath = sPathBase
 
 
             dateDocDate = CDate(DateValue(sDocDate) & "")

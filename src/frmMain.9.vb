@@ -218,6 +218,7 @@ Partial Public Class frmMain
             sSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & lAnnPathID
             CMDFilePath.CommandText = sSQL
             sAnnPath = CMDFilePath.ExecuteScalar & "\0"
+            ann.AnnotationsPath = sAnnPath
 
             ' Turns the record-date string back into a Date so the folder path can be formatted
             ' from it.

@@ -99,7 +99,9 @@ Public Class Workspace
 
     Public ReadOnly Property Log As String
         Get
-            Return File.ReadAllText(Path.Combine(Logs, "log.txt"))
+            Using file As New FileStream(Path.Combine(Logs, "log.txt"), FileMode.Open, FileAccess.Read, FileShare.ReadWrite), reader As New StreamReader(file)
+                Return reader.ReadToEnd()
+            End Using
         End Get
     End Property
 
