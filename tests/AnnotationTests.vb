@@ -26,4 +26,54 @@ Public Class AnnotationTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ConversionEmbedsLabelsOfPagesWithAnoFiles()
+        Using ws As New Workspace
+            ws.AddApp("PLATS")
+            ws.AddDoc(1, 3, "P-1")
+            ws.AddPage(1, 1, 5000, "PLATS")
+            Dim plain = ws.AddPage(1, 2, 5001, "PLATS")
+            ws.AddPage(1, 3, 5002, "PLATS")
+            Dim folder = Path.Combine(ws.Annotations, "0")
+            Workspace.MakeAno(Workspace.AnoFile(folder, 5000), "APPROVED")
+            Dim cut = Workspace.AnoFile(folder, 5002)
+            Workspace.MakeAno(cut, "CUT SHORT")
+            File.WriteAllBytes(cut, File.ReadAllBytes(cut).Take(40).ToArray())
+            Dim form = ws.OpenForm()
+            form.chkConvertAnnotations.Checked = True
+
+            ws.Convert(form, "PLATS", form.radCopy)
+
+            Dim xmp = Workspace.Xmp(ws.Target("Recorder", #7/4/2019#, "P-1-0001.tif"))
+            Assert.Contains("ann:Text=""APPROVED""", xmp)
+            Assert.Contains("ann:Rotation=""-90""", xmp)
+            Assert.Equal(File.ReadAllBytes(plain), File.ReadAllBytes(ws.Target("Recorder", #7/4/2019#, "P-1-0002.tif")))
+            Assert.Contains("P-1> Error converting annotations: ", ws.Log)
+            Assert.True(File.Exists(ws.Target("Recorder", #7/4/2019#, "P-1-0003.tif")))
+            Assert.Equal(3, Workspace.Rows(ws.DestDb, "SELECT ImageID FROM Images").Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GenericPassTakesAnnotationIdsAndRotatesOnlyWhenAsked()
+        Using ws As New Workspace
+            ws.AddApp("OTHER")
+            ws.AddDoc(1, 1, "G-1")
+            ws.AddPage(1, 1, 5000, Nothing, 7000)
+            Workspace.MakeAno(Workspace.AnoFile(ws.Generic, 7000), "BY ID")
+            Dim target = ws.Target("Recorder", #7/4/2019#, "G-1-0001.tif")
+            Dim form = ws.OpenForm()
+            form.chkConvertAnnotations.Checked = True
+            form.chkAnnIDs.Checked = True
+
+            ws.Convert(form, "OTHER", form.radCopy)
+            Assert.Contains("ann:Text=""BY ID""", Workspace.Xmp(target))
+            Assert.Contains("ann:Rotation=""0""", Workspace.Xmp(target))
+
+            form.chkRotateAnnotation.Checked = True
+            ws.Convert(form, "OTHER", form.radCopy)
+            Assert.Contains("ann:Rotation=""-90""", Workspace.Xmp(target))
+        End Using
+    End Sub
+
 End Class
