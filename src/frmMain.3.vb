@@ -442,6 +442,8 @@ Partial Public Class frmMain
         If Not sLog.EndsWith("\") Then sLog += "\"
 
 
+        ' A warning left by an earlier run must not hold back this run's end entry and message.
+        mWarning = False
         Me.Cursor = Cursors.WaitCursor
         SetFormState(False)
 

@@ -178,6 +178,7 @@ Public Class ConvertTests
     Public Sub GrantorGranteeCountsUpFromTheDocNumberAndNeedsOne()
         Using ws As New Workspace
             ws.AddApp("GRANTOR-GRANTEE")
+            ws.AddApp("OTHER")
             ws.AddDoc(1, 1, "x", "PG1", "BK1")
             ws.AddDoc(2, 1, "y", "PG2", "BK2")
             ws.AddPage(1, 1, 10, "GRANTOR-GRANTEE")
@@ -188,6 +189,10 @@ Public Class ConvertTests
             Assert.Empty(Docs(ws))
             Assert.Contains("Begin conversion", ws.Log)
             Assert.DoesNotContain("End conversion", ws.Log)
+
+            ' The refusal holds for that run alone: a run of another application still ends.
+            Assert.Equal({"Done!"}, ws.Convert(form, "OTHER", form.radCopy))
+            Assert.Contains("End conversion", ws.Log)
 
             ws.Convert(form, "GRANTOR-GRANTEE", form.radCopy, "5")
 
