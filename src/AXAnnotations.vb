@@ -82,7 +82,9 @@ Public Class AXAnnotations
                     textlabel.Text = ann.Content
                     ' The box is measured with the same Arial size as the label font and grown by
                     ' 1% so the text fits inside it.
-                    sz = ann.GetTextSize(New System.Drawing.Font("Arial", logica))
+                    Using measureFont As New System.Drawing.Font("Arial", logica)
+                        sz = ann.GetTextSize(measureFont)
+                    End Using
                     sz.Height *= 1.01
                     sz.Width *= 1.01
                     textlabel.Size = sz
@@ -97,6 +99,8 @@ Public Class AXAnnotations
                 ' the TIFF.
                 Encoder.Xmp = aView.Annotations.Save(Formatter)
                 Encoder.Save(fs, aView.Image, Nothing)
+                ' Cuts off what is left of the old file when the saved image is smaller.
+                fs.SetLength(fs.Position)
                 fs.Close()
                 fs.Dispose()
 
@@ -145,21 +149,23 @@ Public Class AXAnnotations
             br = New BinaryReader(fs)
             fb = br.ReadBytes(CInt(fs.Length))
             ' Offsets into str are also used as offsets into fb below, so each byte has to decode
-            ' to exactly one character.
-            str = System.Text.Encoding.UTF7.GetString(fb)
+            ' to exactly one character: the ANSI code page that Chr and Asc use does, where UTF-7
+            ' would take a '+' as the start of an encoded run.
+            str = System.Text.Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage).GetString(fb)
 
             br.Close()
             fs.Close()
 
             Do While found = True
 
-                indexA = str.IndexOf(startmark, indexA + 1)
+                ' Ordinal, so the markers' NUL bytes are matched and not skipped as ignorable.
+                indexA = str.IndexOf(startmark, indexA + 1, StringComparison.Ordinal)
 
                 Charsonpage = str.Length
 
                 If indexA > 0 Then
                     indexA = indexA + startmark.Length
-                    indexA = str.IndexOf(endofannmark, indexA)
+                    indexA = str.IndexOf(endofannmark, indexA, StringComparison.Ordinal)
                     If indexA > 0 Then
                         indexA = indexA + endofannmark.Length
                         ' Two bytes after the end marker are skipped, and the next byte is the
@@ -196,7 +202,6 @@ Public Class AXAnnotations
                             ann.Left = labelX
                             ann.Top = labelY
                             ann.Rotation = rotation / 10
-                            ann.Rotation = 90
                             annotes.Add(ann)
                         End If
                     End If

@@ -106,8 +106,8 @@ Partial Public Class frmMain
 
             'Document Pro Document Number (generated string)
 
-            sDocNumber = sDocNumber.Replace("[field1]", Trim(CStr(drInst.Item("field1"))))
-            sDocNumber = sDocNumber.Replace("[field2]", Trim(CStr(drInst.Item("field2"))))
+            sDocNumber = sDocNumber.Replace("[field1]", Trim(drInst.Item("field1") & ""))
+            sDocNumber = sDocNumber.Replace("[field2]", Trim(drInst.Item("field2") & ""))
 
             sLogEntry = ""
             sField1 = drInst.Item("field1") & ""
@@ -273,10 +273,10 @@ Partial Public Class frmMain
                                         bOverwriteFile = True
                                     End Try
                                 End If
-                                If chkConvertAnnotations.Checked Then
+                                If chkConvertAnnotations.Checked AndAlso Not bOverwriteFile Then
                                     Try
                                         ' Annotations are written against the destination file, so
-                                        ' this must follow the copy or move.
+                                        ' this must follow a copy or move that placed it.
                                         axConverter.AddAnnotations(iObjectID, sSrcImageFolderName & "\" & sImageFileName, True)
                                     Catch ex As Exception
                                         WriteLogEntry(sDocNumber & "> Error converting annotations: " & f.FullName)

@@ -71,7 +71,7 @@ Partial Public Class frmMain
 
         While drSrcDT.Read
             iLSDocID = Val(drSrcDT.Item("docid") & "")
-            sDocNumber = Trim(drSrcDT.Item("field1")) & String.Empty
+            sDocNumber = Trim(drSrcDT.Item("field1") & String.Empty)
 
             sDate = txtDate.Text
             If Not String.IsNullOrEmpty(sDate) Then
@@ -245,8 +245,8 @@ Partial Public Class frmMain
                                     End Try
                                 End If
                                 ' Annotations are tied to the object id and written to the
-                                ' destination file name.
-                                If chkConvertAnnotations.Checked Then
+                                ' destination file name, once the copy or move has placed it.
+                                If chkConvertAnnotations.Checked AndAlso Not bSkipOverwrite Then
                                     Try
                                         aXAnnotations.AddAnnotations(iObjectID, sDestFolder & "\" & sImgFile, True)
                                     Catch ex As Exception

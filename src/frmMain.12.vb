@@ -114,7 +114,7 @@ NextDoc:
 
             ' A non-numeric docid becomes 0 and matches no page rows.
             iDocID = CInt(Val(drSrcDocs.Item("docid") & ""))
-            sDocNumber = Trim(drSrcDocs.Item("field1")) & ""
+            sDocNumber = Trim(drSrcDocs.Item("field1") & "")
             dPicklistDate = CStr(drSrcDocs.Item("field2") & "")
             If Not (String.IsNullOrEmpty(dPicklistDate)) Then
                 ' Unparsable dates and years up to 1800 fall back to 1/1/1908, which also sets the
@@ -416,9 +416,9 @@ ReadNextPage:
                                 End If
 
 
-                                ' This runs whatever the copy or move did, against the destination
-                                ' file name.
-                                If chkConvertAnnotations.Checked Then
+                                ' This runs against the destination file name once the copy or
+                                ' move has placed it.
+                                If chkConvertAnnotations.Checked AndAlso Not bFileExists Then
                                     Try
                                         AnnManager.AddAnnotations(iObjectID, sAnnFolder & "\" & sFileName, True)
                                     Catch ex As Exception

@@ -115,7 +115,7 @@ Partial Public Class frmMain
             ' Holds the source docid, which keys the page query further down.
             NumberOfPages = (Val(idrDocs.Item("docid") & ""))
 
-            strField1 = Trim(idrDocs.Item("field1")) + String.Empty
+            strField1 = Trim(idrDocs.Item("field1") & String.Empty)
             strField2 = (idrDocs.Item("field2") & String.Empty)
             If Not String.IsNullOrEmpty(strField2) Then
                 ' Dates that fail to parse, or fall in 1800 or earlier, are logged and replaced
@@ -196,6 +196,10 @@ Partial Public Class frmMain
                     initialcommand.ExecuteNonQuery()
                 End If
 
+            Else
+                ' An existing document still gets the DocInstruments row below, so it needs the
+                ' instrument's ID as well.
+                InstrumentID = GetInstrumentID(initialInstruments, instrument)
             End If
 
             ' add the new additional info
@@ -292,7 +296,7 @@ Partial Public Class frmMain
                                         convertAnnotations = True
                                     End Try
                                 End If
-                                If chkConvertAnnotations.Checked Then
+                                If chkConvertAnnotations.Checked AndAlso Not convertAnnotations Then
                                     Try
                                         annotations.AddAnnotations(ObjectID, FullImageFolder & "\" & originalFileName, True)
                                     Catch ex As Exception

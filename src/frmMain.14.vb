@@ -107,7 +107,7 @@ Partial Public Class frmMain
         Do While drDocs.Read
             ' Assign fields from result set to more meaningful variables
             nSrcDocID = Val(drDocs("docid") & "")
-            sSrcDocNumber = Trim(drDocs("field1")) & ""
+            sSrcDocNumber = Trim(drDocs("field1") & "")
             sRecordDate = drDocs("field3") & String.Empty
             If Not String.IsNullOrEmpty(sRecordDate) Then
                 ' Unparseable dates and years up to 1800 are logged and replaced with 1/1/1908; a
@@ -125,7 +125,7 @@ Partial Public Class frmMain
                 sRecordDate = DateValue("1/1/1908")
             End If
             sFileNumber = sSrcDocNumber
-            sPartyName = Trim(drDocs("field2")) & String.Empty
+            sPartyName = Trim(drDocs("field2") & String.Empty)
 
             ' Assign the department ID
             If Not cboDepartments.Text = "" Then
@@ -344,9 +344,9 @@ Partial Public Class frmMain
                                         blnExists = True
                                     End Try
                                 End If
-                                ' Runs on the destination path whatever the outcome of the copy or
-                                ' move above; failures are logged and do not stop the page.
-                                If chkConvertAnnotations.Checked Then
+                                ' Runs on the destination path once the copy or move above has
+                                ' placed the file; failures are logged and do not stop the page.
+                                If chkConvertAnnotations.Checked AndAlso Not blnExists Then
                                     ' Convert annotations
                                     Try
                                         axannt.AddAnnotations(nSrcObjectID, sDestImageFolder & "\" & sImageName, True)

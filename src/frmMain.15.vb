@@ -87,8 +87,8 @@ Partial Public Class frmMain
             DocNumber = DocNumberMask & String.Empty
             ' Mask placeholders are filled from the source row, e.g. mask "[field1]-[field2]" with
             ' 12 and 345 gives "12-345".
-            DocNumber = DocNumber.Replace("[field1]", Trim(DT("field1")))
-            DocNumber = DocNumber.Replace("[field2]", Trim(DT("field2")))
+            DocNumber = DocNumber.Replace("[field1]", Trim(DT("field1") & ""))
+            DocNumber = DocNumber.Replace("[field2]", Trim(DT("field2") & ""))
             filenumber = ""
 
             Field1 = DT("field1") & ""
@@ -282,8 +282,8 @@ Partial Public Class frmMain
                                 End If
 
                                 ' Annotations are written onto the destination file, so they are
-                                ' attempted even when the copy above failed.
-                                If chkConvertAnnotations.Checked Then
+                                ' attempted only when the copy above placed it.
+                                If chkConvertAnnotations.Checked AndAlso Not bFolderMissing Then
                                     Try
                                         axa.AddAnnotations(ObjectID, destfolder & "\" & RecordDate, True)
                                     Catch ex As Exception

@@ -115,8 +115,8 @@ Partial Public Class frmMain
 
             If iDocID = 0 Then
 
-                ' The counter is reset only when a new document is created, so each later record
-                ' for the same DocNumber adds a type-2 party with SortOrder 2, 3 and so on.
+                ' The counter starts again for each document, so each later record for the same
+                ' DocNumber adds a type-2 party with SortOrder 2, 3 and so on.
                 i = 1
 
 
@@ -188,15 +188,25 @@ Partial Public Class frmMain
 
             Else
                 WriteLogEntry("Document record exists for doc " & newdoc)
+                ' A document from an earlier run numbers its parties from 1 again, not on from the
+                ' document before it.
+                If iDocID <> lDocID Then i = 1
                 lDocID = iDocID
             End If
+
+            ' A rerun finds the party it wrote before under the same number and adds it only once.
+            cmdDestTemp.CommandText = "SELECT COUNT(*) FROM Parties WHERE Docid = ? AND PartyType = 2 AND SortOrder = ?"
+            cmdDestTemp.Parameters.AddWithValue("@Docid", lDocID)
+            cmdDestTemp.Parameters.AddWithValue("@SortOrder", i)
+            ret = Val(cmdDestTemp.ExecuteScalar & "")
+            cmdDestTemp.Parameters.Clear()
 
             sSQL = "INSERT INTO Parties (Docid, PartyName, PartyType, SortOrder) VALUES ( " & _
                    lDocID & ", '" & SqlSafe(newtitle) & "', 2, " & i & ")"
 
 
             cmdDestTemp.CommandText = sSQL
-            cmdDestTemp.ExecuteNonQuery()
+            If ret = 0 Then cmdDestTemp.ExecuteNonQuery()
 
 
             i = i + 1
@@ -331,7 +341,7 @@ Partial Public Class frmMain
 
                                 ' Annotations are keyed by the source objectid and written onto
                                 ' the destination file after it is placed.
-                                If chkConvertAnnotations.Checked = True Then
+                                If chkConvertAnnotations.Checked = True AndAlso Not bError Then
                                     Try
                                         AXAnnotate.AddAnnotations(iImageID, destpath & "\" & newimage, True)
                                     Catch ex As Exception

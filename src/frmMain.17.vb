@@ -210,9 +210,9 @@ Partial Public Class frmMain
                 Rng = ""
             End If
 
-            ' A short section is zero-padded to 2 characters, so "5" becomes "05". A null field is
-            ' not "0", so it becomes "00" and counts as a value in the insert test below.
-            If dr.Item("Sec") & "" <> "0" Then
+            ' A short section is zero-padded to 2 characters, so "5" becomes "05". A null or empty
+            ' field, like "0", stays empty and so is no value in the insert test below.
+            If dr.Item("Sec") & "" <> "0" AndAlso dr.Item("Sec") & "" <> "" Then
                 Sec = dr.Item("Sec") & ""
                 If Sec.Length > 2 Then
                     Sec = Sec.Substring(0, 2)
@@ -226,7 +226,7 @@ Partial Public Class frmMain
 
             ' Lot is padded to 5 characters, so "12" becomes "00012", and it is cut to 5 when
             ' longer.
-            If dr.Item("Lot") & "" <> "0" Then
+            If dr.Item("Lot") & "" <> "0" AndAlso dr.Item("Lot") & "" <> "" Then
                 Lot = dr.Item("Lot") & ""
                 If Lot.Length > 5 Then
                     Lot = Lot.Substring(0, 5)
@@ -239,7 +239,7 @@ Partial Public Class frmMain
             End If
 
             ' Block is padded to 3 characters, so "7" becomes "007".
-            If dr.Item("Block") & "" <> "0" Then
+            If dr.Item("Block") & "" <> "0" AndAlso dr.Item("Block") & "" <> "" Then
                 Block = dr.Item("Block") & ""
                 If Block.Length > 3 Then
                     Block = Block.Substring(0, 3)
@@ -257,7 +257,7 @@ Partial Public Class frmMain
                 ' name are kept.
                 If SubName.StartsWith("'") Then SubName = SubName.Substring(1, SubName.Length - 1)
                 If SubName.EndsWith("'") Then SubName = SubName.Substring(0, SubName.Length - 1)
-                SubID = GetSubID(condest, 0, SqlSafe(SubName))
+                SubID = GetSubID(condest, 0, SubName)
             Else
                 SubID = 0
             End If
@@ -288,6 +288,7 @@ Partial Public Class frmMain
 
         Loop
 
+        dr.Close()
         cmdSrc.Dispose()
         cmdDest.Dispose()
 

@@ -51,6 +51,7 @@ Partial Public Class frmMain
             rs = cmdApps.ExecuteReader
         Catch ex As Exception
             MessageBox.Show("Unable to load application list. Make sure the schema name is correct.")
+            cnApps.Close()
             Exit Sub
         End Try
 
@@ -65,6 +66,7 @@ Partial Public Class frmMain
         Loop
 
         rs.Close()
+        cnApps.Close()
     End Sub
 
     Public Sub LoadInstruments()
@@ -95,6 +97,7 @@ Partial Public Class frmMain
         Loop
 
         rs.Close()
+        cnInst.Close()
     End Sub
 
     Public Sub LoadDepartments()
@@ -123,6 +126,7 @@ Partial Public Class frmMain
         Loop
 
         rs.Close()
+        cnDept.Close()
     End Sub
 
     Public Function GetDataTableName() As String
@@ -157,6 +161,8 @@ Partial Public Class frmMain
             sTable = rs("dtname") & ""
             sDTname = sTable & ""
         End If
+        rs.Close()
+        cnApps.Close()
 
         Return sTable
     End Function
@@ -189,6 +195,8 @@ Partial Public Class frmMain
             sTable = rs("dlname") & ""
             sDLname = sTable & ""
         End If
+        rs.Close()
+        cnApps.Close()
 
         Return sTable
     End Function
@@ -540,6 +548,8 @@ Partial Public Class frmMain
         SetFormState(True)
         cnDest.Close()
         cnDest.Dispose()
+        cnSrc.Close()
+        cnSrc.Dispose()
     End Sub
 
 End Class

@@ -210,9 +210,9 @@ Partial Public Class frmMain
             iNumPages = Val("" & sdrAddlAbstracts("numobjects"))
 
             sLastName = "" & sdrAddlAbstracts("field5")
-            ' DateValue parses with the current culture and throws on a null or unparseable
-            ' field3, which stops the whole run.
-            sScanDate = DateValue(sdrAddlAbstracts("field3"))
+            ' DateValue parses with the current culture. A null or unparseable field3 is taken as
+            ' the earliest date, so the fallback below logs it and uses 1/1/1900.
+            If IsDate(sdrAddlAbstracts("field3")) Then sScanDate = DateValue(sdrAddlAbstracts("field3")) Else sScanDate = Date.MinValue
 
             If sScanDate.Year < 1800 Then
                 ' DANGER
@@ -229,7 +229,10 @@ Partial Public Class frmMain
                 sInstrumentName = ""
             Else
                 ' Splits field2 from the right. "ABC-12-34" gives sPage "-34", then sBook "-12",
-                ' leaving the name "ABC"; the result is name "34-ABC" and book "12".
+                ' leaving the name "ABC"; the result is name "34-ABC" and book "12". A part that
+                ' is missing stays empty rather than keeping an earlier row's value.
+                sPage = ""
+                sBook = ""
                 If sInstrumentName.Contains("-") Then
                     sPage = "" & sInstrumentName.Substring(sInstrumentName.LastIndexOf("-"), sInstrumentName.Length - sInstrumentName.LastIndexOf("-"))
                     sInstrumentName = "" & sInstrumentName.Substring(0, sInstrumentName.Length - sPage.Length)

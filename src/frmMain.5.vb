@@ -101,8 +101,9 @@ Partial Public Class frmMain
             iPageNum = rdrTemp.Item("pagenum")
             iAnnObjID = rdrTemp.Item("objectid")
             sAppName = rdrTemp.Item("InstrumentType") & ""
-            ' The time part of RecordDate is dropped, so the date only picks the day folder.
-            dTemp = DateValue(rdrTemp.Item("RecordDate")) & ""
+            ' The time part of RecordDate is dropped, so the date only picks the day folder. A
+            ' RecordDate that is not a date falls back to 1/1/1900, as for a new document below.
+            If IsDate(rdrTemp.Item("RecordDate")) Then dTemp = DateValue(rdrTemp.Item("RecordDate")) & "" Else dTemp = DateValue("1/1/1900")
             iImgCnt = rdrTemp.Item("numobjects")
 
             bAddingFile = False
@@ -198,6 +199,9 @@ Partial Public Class frmMain
 
                             Catch ex As Exception
                                 WriteLogEntry("Could not complete document creation for document " & sRecType)
+                                ' The page is left where it is, with no Images row, for a document
+                                ' that could not be completed.
+                                Exit For
                             End Try
                         End If
 
@@ -266,7 +270,7 @@ Partial Public Class frmMain
                             End If
 
                             'Moves the annotations into the archive
-                            If chkConvertAnnotations.Checked Then
+                            If chkConvertAnnotations.Checked AndAlso Not bAddingFile Then
                                 Try
                                     ' The rotate flag is always True here. ConvertImages takes it
                                     ' from chkRotateAnnotation instead.
@@ -427,8 +431,11 @@ Partial Public Class frmMain
             End If
 
             If bUseAnnIDs Then
+                ' A page with no annotation ID takes 0, not the ID of an earlier page.
                 If Not IsDBNull(rdrTemp.Item("annoteid")) Then
                     iAnnID = rdrTemp.Item("annoteid")
+                Else
+                    iAnnID = 0
                 End If
             Else
                 iAnnID = iAnnObjID
@@ -458,9 +465,9 @@ Partial Public Class frmMain
                             ' of the destination path.
                             sTemp2 = cboDepartments.Text & ""
 
-                            ' txtDate must hold a valid date. DateValue throws here, outside the
-                            ' Try, which ends the whole run.
-                            dTemp = DateValue(txtDate.Text) & ""
+                            ' Text in txtDate that is not a date falls back to 1/1/1908, as in the
+                            ' other conversions.
+                            If IsDate(txtDate.Text) Then dTemp = DateValue(txtDate.Text) & "" Else dTemp = DateValue("1/1/1908")
 
                             If cboDepartments.Text <> "" Then
                                 iDeptID = GetDeptID(conDest, sTemp2)
@@ -510,6 +517,9 @@ Partial Public Class frmMain
 
                             Catch ex As Exception
                                 WriteLogEntry("Could not complete document creation for document " & sRecType)
+                                ' The page is left where it is, with no Images row, for a document
+                                ' that could not be completed.
+                                Exit For
                             End Try
                         Else
                             ' An existing document keeps its stored record date and department, so
@@ -574,7 +584,7 @@ Partial Public Class frmMain
                             End If
 
                             'Moves the annotations into the archive
-                            If chkConvertAnnotations.Checked Then
+                            If chkConvertAnnotations.Checked AndAlso Not bAddingFile Then
                                 Try
                                     oAnnotations.AddAnnotations(iAnnID, sTemp6 & "\" & sDestFileName, bRotateAnnotations)
                                 Catch exAnn As Exception

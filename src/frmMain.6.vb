@@ -154,7 +154,7 @@ Partial Public Class frmMain
             lngObjectID = Val(drSrc("docid") & "")
 
             ' DocNumber column
-            strDocNumber = Trim(drSrc("field1")) & ""
+            strDocNumber = Trim(drSrc("field1") & "")
             strFileNumber = ""
 
             strRecBook = drSrc("field2") & ""
@@ -388,9 +388,9 @@ Partial Public Class frmMain
                                     End Try
                                 End If
 
-                                ' Annotations are applied to the destination path even when the
-                                ' copy or move above failed.
-                                If chkConvertAnnotations.Checked Then
+                                ' Annotations are applied to the destination file only when the
+                                ' copy or move above placed it.
+                                If chkConvertAnnotations.Checked AndAlso Not blnIsPrimary Then
                                     Try
                                         axAnn.AddAnnotations(lngImageID, strDest & "\" & strLegalDesc, True)
                                     Catch ex As Exception

@@ -83,8 +83,8 @@ Partial Public Class frmMain
 
             ' Fills the [field1] and [field2] tokens of the document number template. For example,
             ' "[field2]-[field1]" with field2 "B12" and field1 "34" gives "B12-34".
-            sCurDocNumber = sCurDocNumber.Replace("[field1]", Trim(rdrSrcDocs("field1")))
-            sCurDocNumber = sCurDocNumber.Replace("[field2]", Trim(rdrSrcDocs("field2")))
+            sCurDocNumber = sCurDocNumber.Replace("[field1]", Trim(rdrSrcDocs("field1") & ""))
+            sCurDocNumber = sCurDocNumber.Replace("[field2]", Trim(rdrSrcDocs("field2") & ""))
 
             sDocInstruments = ""
             sSrcBook = rdrSrcDocs("field2") & ""
@@ -273,10 +273,10 @@ Partial Public Class frmMain
                                     End Try
                                 End If
 
-                                If chkConvertAnnotations.Checked = True Then
+                                If chkConvertAnnotations.Checked = True AndAlso Not bOverWriteFlag Then
                                     Try
                                         ' Annotations are written onto the destination file, so
-                                        ' this must come after the copy or move. A failure is
+                                        ' this must come after a copy or move that placed it. A failure is
                                         ' logged and the page is still registered.
                                         annconverter.AddAnnotations(iObjectID, sDestPath2 & "\" & sImageFileName, True)
                                     Catch ex3

@@ -118,7 +118,7 @@ Partial Public Class frmMain
         dr = cmdSrc.ExecuteReader()
         Do While dr.Read
             lXtenderDocID = CInt(Val(dr("docid") & ""))
-            sNoteKey = Trim(CStr(dr("field1"))) & ""
+            sNoteKey = Trim(dr("field1") & "")
             sFileNumber = ""
             sSec = CStr(dr("field2") & "")
             If Not String.IsNullOrEmpty(sSec) Then
@@ -289,11 +289,10 @@ Partial Public Class frmMain
                                         bCopyFileFailed = True
                                     End Try
                                 End If
-                                If chkConvertAnnotations.Checked = True Then
+                                If chkConvertAnnotations.Checked = True AndAlso Not bCopyFileFailed Then
                                     Try
                                         ' Annotations are converted for the objectid against the
-                                        ' destination file. This runs even when the copy or move
-                                        ' failed.
+                                        ' destination file, once the copy or move has placed it.
                                         myAnnotations.AddAnnotations(lPages, sImageDest & "\" & sFileName, True)
                                     Catch ex As Exception
                                         WriteLogEntry(sNoteKey & "> Error converting annotations: " & fi.FullName)

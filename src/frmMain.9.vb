@@ -99,6 +99,11 @@ Partial Public Class frmMain
 
             MessageBox.Show("Please enter a numeric value in the Document Number field")
             mWarning = True
+            drInstrument.Close()
+            cmd1.Dispose()
+            cmdOption.Dispose()
+            CMDFilePath.Dispose()
+            cmd2.Dispose()
             Exit Sub
         End If
 
@@ -295,7 +300,7 @@ Partial Public Class frmMain
                                     End Try
                                 End If
 
-                                If chkConvertAnnotations.Checked Then
+                                If chkConvertAnnotations.Checked AndAlso Not bOverwriteError Then
                                     'Load the annotation for the original binary file
                                     Try
                                         ' Annotations are read by the source object ID and applied

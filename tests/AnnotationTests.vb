@@ -5,7 +5,7 @@ Public Class AnnotationTests
         Using ws As New Workspace
             Dim tif = Path.Combine(ws.Root, "page.tif")
             Workspace.MakeTiff(tif)
-            Workspace.MakeAno(Workspace.AnoFile(ws.Annotations, 5000), "APPROVED", "Lot 7")
+            Workspace.MakeAno(Workspace.AnoFile(ws.Annotations, 5000), 450, "APPROVED", "Lot 7")
             Dim converter As New AXAnnotations With {.AnnotationsPath = ws.Annotations}
 
             Dim before = File.ReadAllBytes(tif)
@@ -17,8 +17,10 @@ Public Class AnnotationTests
             Assert.StartsWith("<?xpacket", xmp)
             Assert.Contains("ann:Text=""APPROVED""", xmp)
             Assert.Contains("ann:Text=""Lot 7""", xmp)
-            Assert.Contains("ann:X=""528"" ann:Y=""288""", xmp)
+            Assert.Contains("ann:X=""555"" ann:Y=""288""", xmp)
             Assert.Contains("ann:Rotation=""0""", xmp)
+            Assert.True(converter.AddAnnotations(5000, tif, True))
+            Assert.Contains("ann:Rotation=""-45""", Workspace.Xmp(tif))
             Using page As New Drawing.Bitmap(tif)
                 Assert.Equal(8, page.Width)
                 Assert.Equal(210, page.GetPixel(0, 7).R)
@@ -35,10 +37,10 @@ Public Class AnnotationTests
             Dim plain = ws.AddPage(1, 2, 5001, "PLATS")
             ws.AddPage(1, 3, 5002, "PLATS")
             Dim folder = Path.Combine(ws.Annotations, "0")
-            Workspace.MakeAno(Workspace.AnoFile(folder, 5000), "APPROVED")
+            Workspace.MakeAno(Workspace.AnoFile(folder, 5000), 900, "APPROVED")
             Dim cut = Workspace.AnoFile(folder, 5002)
-            Workspace.MakeAno(cut, "CUT SHORT")
-            File.WriteAllBytes(cut, File.ReadAllBytes(cut).Take(40).ToArray())
+            Workspace.MakeAno(cut, 900, "CUT SHORT")
+            File.WriteAllBytes(cut, File.ReadAllBytes(cut).Take(36).ToArray())
             Dim form = ws.OpenForm()
             form.chkConvertAnnotations.Checked = True
 
@@ -60,7 +62,7 @@ Public Class AnnotationTests
             ws.AddApp("OTHER")
             ws.AddDoc(1, 1, "G-1")
             ws.AddPage(1, 1, 5000, Nothing, 7000)
-            Workspace.MakeAno(Workspace.AnoFile(ws.Generic, 7000), "BY ID")
+            Workspace.MakeAno(Workspace.AnoFile(ws.Generic, 7000), 900, "BY ID")
             Dim target = ws.Target("Recorder", #7/4/2019#, "G-1-0001.tif")
             Dim form = ws.OpenForm()
             form.chkConvertAnnotations.Checked = True

@@ -133,15 +133,14 @@ Public Class Workspace
     End Function
 
     ''' <summary>
-    ''' A .ano file laid out as AXAnnotations reads it: per label a start mark, an end mark, five
-    ''' bytes, type 1, X and Y, two bytes, the rotation in tenths, four bytes, the length and the text.
-    ''' (The end mark's zeros are ignorable in the culture-aware IndexOf, which so finds it at its
-    ''' first FF, three bytes on.)
+    ''' A .ano file laid out as AXAnnotations reads it: per label a start mark, two bytes, the end
+    ''' mark, two bytes, type 1, X (555, its low byte a '+') and Y (288), two bytes, the rotation in
+    ''' tenths, four bytes, the length and the text.
     ''' </summary>
-    Public Shared Sub MakeAno(file As String, ParamArray labels() As String)
+    Public Shared Sub MakeAno(file As String, rotation As Integer, ParamArray labels() As String)
         Dim data As New List(Of Byte)(Encoding.ASCII.GetBytes("ANO"))
         For Each label In labels
-            data.AddRange({&HFF, 1, 0, 0, 0, 7, 7, 0, 0, 0, &HFF, &HFF, 0, 0, 0, 0, 0, 1, &H10, 2, &H20, 1, 0, 0, &H84, 3, 0, 0, 0, 0, CByte(label.Length)})
+            data.AddRange({&HFF, 1, 0, 0, 0, 7, 7, 0, 0, 0, &HFF, &HFF, 0, 0, 1, &H2B, 2, &H20, 1, 0, 0, CByte(rotation Mod 256), CByte(rotation \ 256), 0, 0, 0, 0, CByte(label.Length)})
             data.AddRange(Encoding.ASCII.GetBytes(label))
         Next
         Directory.CreateDirectory(Path.GetDirectoryName(file))
