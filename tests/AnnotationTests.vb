@@ -62,6 +62,7 @@ Public Class AnnotationTests
             ws.AddApp("OTHER")
             ws.AddDoc(1, 1, "G-1")
             ws.AddPage(1, 1, 5000, Nothing, 7000)
+            ws.AddPage(1, 2, 5001, Nothing)
             Workspace.MakeAno(Workspace.AnoFile(ws.Generic, 7000), 900, "BY ID")
             Dim target = ws.Target("Recorder", #7/4/2019#, "G-1-0001.tif")
             Dim form = ws.OpenForm()
@@ -71,10 +72,40 @@ Public Class AnnotationTests
             ws.Convert(form, "OTHER", form.radCopy)
             Assert.Contains("ann:Text=""BY ID""", Workspace.Xmp(target))
             Assert.Contains("ann:Rotation=""0""", Workspace.Xmp(target))
+            Assert.Null(Workspace.Xmp(ws.Target("Recorder", #7/4/2019#, "G-1-0002.tif")))
 
             form.chkRotateAnnotation.Checked = True
             ws.Convert(form, "OTHER", form.radCopy)
             Assert.Contains("ann:Rotation=""-90""", Workspace.Xmp(target))
+        End Using
+    End Sub
+
+    <Theory>
+    <InlineData("PLATS", "PLATS", "S-1")>
+    <InlineData("CRN_REC", "CNR_REC", "S-1")>
+    <InlineData("TRACT", "TRACT", "S-1")>
+    <InlineData("REAL", "REAL", "S-1")>
+    <InlineData("REAL_ARCHIVE", "REAL_ARCHIVE", "S-1")>
+    <InlineData("MISC", "MISC", "S-1")>
+    <InlineData("UCC", "UCC", "S-1")>
+    <InlineData("WARD_COUNTY", "SAMPLE_COUNTY", "S-1")>
+    <InlineData("GRANTOR-GRANTEE", "GRANTOR-GRANTEE", "001")>
+    Public Sub SkippedImagesGetNoAnnotations(app As String, folder As String, name As String)
+        Using ws As New Workspace
+            ws.AddApp(app)
+            ws.AddDoc(1, 1, "S-1", "7/4/2019", "7/4/2019")
+            ws.AddPage(1, 1, 300, folder)
+            Workspace.MakeAno(Workspace.AnoFile(Path.Combine(ws.Annotations, "0"), 300), 900, "APPROVED")
+            Dim target = ws.Target("Recorder", #7/4/2019#, name & "-0001.tif")
+            Directory.CreateDirectory(Path.GetDirectoryName(target))
+            Workspace.MakeTiff(target)
+            Dim form = ws.OpenForm()
+            form.chkConvertAnnotations.Checked = True
+
+            ws.Convert(form, app, form.radCopySkip, "[field1]")
+
+            Assert.Contains(name & "-0001.tif image file already exists", ws.Log)
+            Assert.Null(Workspace.Xmp(target))
         End Using
     End Sub
 

@@ -203,6 +203,43 @@ Public Class ConvertTests
         End Using
     End Sub
 
+    <Theory>
+    <InlineData("PLATS")>
+    <InlineData("CRN_REC")>
+    <InlineData("TRACT")>
+    <InlineData("REAL")>
+    <InlineData("REAL_ARCHIVE")>
+    <InlineData("MISC")>
+    <InlineData("UCC")>
+    <InlineData("WARD_COUNTY")>
+    Public Sub NullSourceFieldsDoNotStopTheRun(app As String)
+        Using ws As New Workspace
+            ws.AddApp(app)
+            ws.AddDoc(1, 0)
+            ws.AddDoc(2, 0, "N-2", "Bob")
+            Dim form = ws.OpenForm()
+
+            Assert.Equal({"Done!"}, ws.Convert(form, app, form.radCopy, "[field1]"))
+
+            Assert.Equal({"", "N-2"}, Workspace.Rows(ws.DestDb, "SELECT DocNumber FROM Documents ORDER BY DocID"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RealArchiveLinksAnExistingFirstDocumentToItsInstrument()
+        Using ws As New Workspace
+            ws.AddApp("REAL_ARCHIVE")
+            ws.AddDoc(1, 0, "RA-1", "2/3/1985", "BK", "PG")
+            Workspace.Exec(ws.DestDb, "INSERT INTO Documents (DocNumber) VALUES ('RA-1')")
+            Workspace.Exec(ws.DestDb, "INSERT INTO Instruments (Name) VALUES ('PLAT')")
+            Dim form = ws.OpenForm()
+
+            ws.Convert(form, "REAL_ARCHIVE", form.radCopy)
+
+            Assert.Equal({"1|PLAT|BK|PG|1"}, Links(ws))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub GenericPassConvertsNewAndExistingDocuments()
         Using ws As New Workspace
@@ -212,17 +249,22 @@ Public Class ConvertTests
             ws.AddPage(1, 1, 5000, Nothing)
             ws.AddPage(1, 2, 5001, Nothing)
             ws.AddPage(2, 1, 6000, Nothing)
+            ws.AddDoc(3, 1, "G-3")
+            ws.AddPage(3, 1, 7000, Nothing)
             Workspace.Exec(ws.DestDb, "INSERT INTO Documents (DocNumber, DepartmentID, RecordDateTime) VALUES ('G-2', 2, '2/3/2001')")
+            Workspace.Exec(ws.DestDb, "CREATE TRIGGER refuse BEFORE INSERT ON Documents WHEN NEW.DocNumber = 'G-3' BEGIN SELECT RAISE(ABORT, 'refused'); END")
             Dim form = ws.OpenForm()
 
-            Assert.Equal({"Done!"}, ws.Convert(form, "OTHER", form.radCopy))
+            Assert.Equal({"Done!"}, ws.Convert(form, "OTHER", form.radCopy, recordDate:=""))
 
-            Assert.Equal({"G-2|2|1|2/3/2001", "G-1|1|2|7/4/2019"}, Docs(ws))
+            Assert.Equal({"G-2|2|1|2/3/2001", "G-1|1|2|1/1/1908"}, Docs(ws))
             Assert.Equal({"2|PLAT|||1"}, Links(ws))
             Assert.Equal({"Document Created|2"}, Workspace.Rows(ws.DestDb, "SELECT Title, ItemID FROM EventLog"))
-            Assert.Equal({"2|Recorder\2019\Jul\04|G-1-0001.tif|1", "2|Recorder\2019\Jul\04|G-1-0002.tif|2", "1|Clerk\2001\Feb\03|G-2-0001.tif|1"}, ImageRows(ws))
+            Assert.Equal({"2|Recorder\1908\Jan\01|G-1-0001.tif|1", "2|Recorder\1908\Jan\01|G-1-0002.tif|2", "1|Clerk\2001\Feb\03|G-2-0001.tif|1"}, ImageRows(ws))
             Assert.True(File.Exists(ws.Target("Clerk", #2/3/2001#, "G-2-0001.tif")))
-            Assert.True(File.Exists(ws.Target("Recorder", #7/4/2019#, "G-1-0002.tif")))
+            Assert.True(File.Exists(ws.Target("Recorder", #1/1/1908#, "G-1-0002.tif")))
+            Assert.Contains("Could not complete document creation for document G-3", ws.Log)
+            Assert.False(File.Exists(ws.Target("Recorder", #1/1/1908#, "G-3-0001.tif")))
         End Using
     End Sub
 
