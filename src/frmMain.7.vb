@@ -276,8 +276,8 @@ Partial Public Class frmMain
                                 If chkConvertAnnotations.Checked = True AndAlso Not bOverWriteFlag Then
                                     Try
                                         ' Annotations are written onto the destination file, so
-                                        ' this must come after a copy or move that placed it. A failure is
-                                        ' logged and the page is still registered.
+                                        ' this must come after a copy or move that placed it. A
+                                        ' failure is logged and the page is still registered.
                                         annconverter.AddAnnotations(iObjectID, sDestPath2 & "\" & sImageFileName, True)
                                     Catch ex3
                                         WriteLogEntry(sCurDocNumber & "> Error converting annotations: " & fifImage.FullName)
