@@ -84,36 +84,36 @@ Partial Public Class frmMain
         Dim lngCityID As Integer
         Dim lngDeptID As Integer
         Dim lngSubdivisionID As Integer
-        Dim lngObjectID As Integer
+        Dim lngSrcDocID As Integer
         Dim strDocNumberEntry As String = String.Empty
         Dim strDocNumber As String
         Dim strInstrumentType As String
-        Dim strRecType As String
+        Dim strRecordDate As String
         Dim lngNumPages As Integer
-        Dim lngImageID As Integer
+        Dim lngObjectID As Integer
         Dim intFolder1 As Integer
         Dim intFolder2 As Integer
-        Dim lngNumImages As Integer
+        Dim lngImageID As Integer
         Dim intPageNumber As Integer
-        Dim lngImgDocID As Integer
+        Dim lngInstrumentID As Integer
         Dim lngDepartmentInstrumentsID As Integer
-        Dim strOrigPath As String
-        Dim strNewPath As String
+        Dim strAnnPath As String
+        Dim strSrcFolder As String
         Dim strImagePath As String
         Dim strDeptFolder As String
         Dim strRelativePath As String
         Dim strSubFolderName As String
         Dim strResourcePath As String
         Dim strDest As String
-        Dim strImageFileName As String
-        Dim dtCurDateTime As Date
+        Dim strPageNumber As String
+        Dim dtRecordDate As Date
         Dim strRecBook As String
         Dim strRecPage As String
-        Dim strFilename As String
-        Dim blnIsPrimary As Boolean
+        Dim strSQL As String
+        Dim blnCopyFailed As Boolean
         Dim strFileNumber As String
-        Dim strSpecLegal As String
-        Dim strLegalDesc As String
+        Dim strSec As String
+        Dim strImageFileName As String
         Dim strSubdivision As String
         Dim strCityCode As String
         Dim strTwp As String
@@ -138,20 +138,20 @@ Partial Public Class frmMain
         strInstrumentType = cboInstruments.Text
         dtInstruments = GetInstruments(condest)
 
-        ' strRecType is a String holding a converted Date, so its format follows the current
+        ' strRecordDate is a String holding a converted Date, so its format follows the current
         ' culture; it feeds both RecordDateTime and the destination folder date.
-        If IsDate(txtDate.Text) Then strRecType = DateValue(txtDate.Text) Else strRecType = DateValue("1/1/1908")
+        If IsDate(txtDate.Text) Then strRecordDate = DateValue(txtDate.Text) Else strRecordDate = DateValue("1/1/1908")
 
         strSubFolderName = txtImageFolderName.Text & String.Empty
         ' An empty folder name falls back to PLATS.
         If String.IsNullOrEmpty(strSubFolderName) Then strSubFolderName = "PLATS" Else strSubFolderName = txtImageFolderName.Text
 
-        strFilename = "SELECT * FROM xtender." & sDTname
-        ctlSrc.CommandText = strFilename
+        strSQL = "SELECT * FROM xtender." & sDTname
+        ctlSrc.CommandText = strSQL
         drSrc = ctlSrc.ExecuteReader()
         Do While drSrc.Read()
             ' DocID column
-            lngObjectID = Val(drSrc("docid") & "")
+            lngSrcDocID = Val(drSrc("docid") & "")
 
             ' DocNumber column
             strDocNumber = Trim(drSrc("field1") & "")
@@ -159,11 +159,11 @@ Partial Public Class frmMain
 
             strRecBook = drSrc("field2") & ""
             strRecPage = drSrc("field3") & ""
-            strSpecLegal = drSrc("field4") & ""
-            If Not String.IsNullOrEmpty(strSpecLegal) Then
+            strSec = drSrc("field4") & ""
+            If Not String.IsNullOrEmpty(strSec) Then
                 ' Pads one-digit sections, so "5" becomes "05"; longer values are left as they
                 ' are.
-                strSpecLegal = strSpecLegal.PadLeft(2, "0")
+                strSec = strSec.PadLeft(2, "0")
             End If
             strTwp = drSrc("field5") & ""
             ' A township or range of "0" is stored as empty.
@@ -199,81 +199,81 @@ Partial Public Class frmMain
             lngDocID = foundDocID
             If foundDocID = 0 Then
                 ' Insert into documents table
-                strFilename = "INSERT INTO Documents " & _
+                strSQL = "INSERT INTO Documents " & _
                                 "(" & _
                                     "DocNumber, DepartmentID, Pages, RecordDateTime, FileNumber, CreateDateTime" & _
                                 ") VALUES (" & _
                                     "'" & SqlSafe(strDocNumber) & "', " & _
                                     lngDeptID & ", " & _
                                     lngNumPages & ", " & _
-                                    "'" & strRecType & "', " & _
+                                    "'" & strRecordDate & "', " & _
                                     "'" & SqlSafe(strFileNumber) & "', " & _
                                     "'" & Now.ToShortDateString & " " & Now.ToShortTimeString & "')"
-                ctlDest.CommandText = strFilename
+                ctlDest.CommandText = strSQL
                 ctlDest.ExecuteNonQuery()
                 ' Retrieve the docid for use later
                 lngDocID = GetDocID(condest, strDocNumber)
 
                 ' Get the instrumentid
-                lngImgDocID = GetInstrumentID(dtInstruments, strInstrumentType)
-                If lngImgDocID = 0 Then
+                lngInstrumentID = GetInstrumentID(dtInstruments, strInstrumentType)
+                If lngInstrumentID = 0 Then
                     ' Adds the selected instrument type when it does not exist yet, with the same
                     ' flags as ConvertInstruments.
-                    strFilename = "INSERT INTO Instruments ([Name], [IsDocumentType], [Active], [CanRelease]) " & _
+                    strSQL = "INSERT INTO Instruments ([Name], [IsDocumentType], [Active], [CanRelease]) " & _
                                 "Values ('" & SqlSafe(strInstrumentType) & "', " & 1 & ", " & 1 & ", " & 0 & ")"
-                    ctlDest.CommandText = strFilename
+                    ctlDest.CommandText = strSQL
                     ctlDest.ExecuteNonQuery()
                     ' The table is reloaded so the lookup just below, and those for later
                     ' documents, can see the new instrument.
                     dtInstruments.Clear()
                     dtInstruments = GetInstruments(condest)
                     ' Retrieve the instrumentid for use later
-                    lngImgDocID = GetInstrumentID(dtInstruments, strInstrumentType)
+                    lngInstrumentID = GetInstrumentID(dtInstruments, strInstrumentType)
                 End If
 
                 ' Log the creation of this document
-                strFilename = "INSERT INTO EventLog ([Title], [UserID], [EventDateTime], [Details], [ItemType], [ItemID], [Workstation]) " & _
+                strSQL = "INSERT INTO EventLog ([Title], [UserID], [EventDateTime], [Details], [ItemType], [ItemID], [Workstation]) " & _
                             "VALUES ('Document Created', " & 1 & ", '" & Now.ToLongTimeString & " " & Now.ToShortDateString & "', " & _
                             "'Document was converted into Document Pro.', " & 2 & ", " & lngDocID & ", '" & _
                             GetMachineName() & "')"
                 ' The event is logged with user 1 and item type 2 for the new document.
-                ctlDest.CommandText = strFilename
+                ctlDest.CommandText = strSQL
                 ctlDest.ExecuteNonQuery()
 
                 ' Create the DocInstrument record
-                strFilename = "INSERT INTO DocInstruments ([DocID], [InstrumentID], [Book], [Page], [IsPrimary]) " & _
-                                "VALUES (" & lngDocID & ", " & lngImgDocID & ", " & _
+                strSQL = "INSERT INTO DocInstruments ([DocID], [InstrumentID], [Book], [Page], [IsPrimary]) " & _
+                                "VALUES (" & lngDocID & ", " & lngInstrumentID & ", " & _
                                 "'" & SqlSafe(strRecBook) & "', '" & _
                                 SqlSafe(strRecPage) & "', " & 1 & ")"
-                ctlDest.CommandText = strFilename
+                ctlDest.CommandText = strSQL
                 ctlDest.ExecuteNonQuery()
 
-                strFilename = "SELECT DeptInstrumentID FROM DeptInstruments WHERE DeptID = " & lngDeptID & " AND " & _
-                                " InstrumentID = " & lngImgDocID
-                ctlDest.CommandText = strFilename
+                strSQL = "SELECT DeptInstrumentID FROM DeptInstruments WHERE DeptID = " & lngDeptID & " AND " & _
+                                " InstrumentID = " & lngInstrumentID
+                ctlDest.CommandText = strSQL
                 ' ExecuteScalar returns Nothing when no DeptInstruments row matches, and Nothing
                 ' converts to 0 here, so 0 means the link is missing.
                 lngDepartmentInstrumentsID = ctlDest.ExecuteScalar
                 If lngDepartmentInstrumentsID = 0 Then
                     ' Create the DeptInstrument record
-                    strFilename = "INSERT INTO DeptInstruments (DeptID, InstrumentID) " & _
-                                  "VALUES (" & lngDeptID & ", " & lngImgDocID & ")"
-                    ctlDest.CommandText = strFilename
+                    strSQL = "INSERT INTO DeptInstruments (DeptID, InstrumentID) " & _
+                                  "VALUES (" & lngDeptID & ", " & lngInstrumentID & ")"
+                    ctlDest.CommandText = strSQL
                     ctlDest.ExecuteNonQuery()
                 End If
 
                 ' Cities and subdivisions are resolved by code and name before this point, so
                 ' Legals takes their IDs.
-                strFilename = "INSERT INTO Legals ([DocID], [CityID], [SubdivisionID], [Twp], [Rge], [Sec], [Notes]) " & _
+                strSQL = "INSERT INTO Legals ([DocID], [CityID], [SubdivisionID], [Twp], [Rge], [Sec], [Notes]) " & _
                                 "VALUES (" & _
                                 lngDocID & ", " & _
                                 lngCityID & ", " & _
                                 lngSubdivisionID & ", " & _
                                 "'" & SqlSafe(strTwp) & "', " & _
                                 "'" & SqlSafe(strRge) & "', " & _
-                                "'" & SqlSafe(strSpecLegal) & "', " & _
+                                "'" & SqlSafe(strSec) & "', " & _
                                 "'" & SqlSafe(strNotes) & "')"
-                ctlDest.CommandText = strFilename
+                ctlDest.CommandText = strSQL
                 ctlDest.ExecuteNonQuery()
             Else
                 ' The documents already exist
@@ -282,13 +282,13 @@ Partial Public Class frmMain
 
             ' Loop thru the sub list records
             ' Now convert the images
-            strFilename = "SELECT * FROM xtender." & sDLname & " WHERE DocID = " & lngObjectID & " ORDER BY ObjectID"
-            ctlSrcImg.CommandText = strFilename
+            strSQL = "SELECT * FROM xtender." & sDLname & " WHERE DocID = " & lngSrcDocID & " ORDER BY ObjectID"
+            ctlSrcImg.CommandText = strSQL
             drSrcImg = ctlSrcImg.ExecuteReader()
 
             ' Get the path from options table
-            strFilename = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
-            ctlDest.CommandText = strFilename
+            strSQL = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
+            ctlDest.CommandText = strSQL
             ' When the resource_path option is missing, the result is just "\Images\".
             strResourcePath = ctlDest.ExecuteScalar() & "\Images\"
 
@@ -296,56 +296,56 @@ Partial Public Class frmMain
             strDeptFolder = GetDeptName(condest, lngDocID)
 
             ' Get the folder for the image source path
-            strFilename = "SELECT path FROM xtender.ae_paths WHERE pathid = " & intFolder1 'DirectoryName
-            ctlSrcImg2.CommandText = strFilename
+            strSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & intFolder1 'DirectoryName
+            ctlSrcImg2.CommandText = strSQL
             ' Builds the source root as the ae_paths path, then the sub folder name (default
             ' PLATS), then "\0"; the 1024 bucket folder is appended per page.
             strImagePath = ctlSrcImg2.ExecuteScalar() & "\" & strSubFolderName & "\0" 'DirectoryName 
 
             ' Get the folder for the annotation source path 
-            strFilename = "SELECT path FROM xtender.ae_paths WHERE pathid = " & intFolder2 'DirectoryName 
-            ctlSrcImg2.CommandText = strFilename
-            strOrigPath = ctlSrcImg2.ExecuteScalar() & "\0" 'DirectoryName 
-            axAnn.AnnotationsPath = strOrigPath
+            strSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & intFolder2 'DirectoryName 
+            ctlSrcImg2.CommandText = strSQL
+            strAnnPath = ctlSrcImg2.ExecuteScalar() & "\0" 'DirectoryName 
+            axAnn.AnnotationsPath = strAnnPath
 
             ' Build the new destination folder
-            dtCurDateTime = DateValue(strRecType) & ""
+            dtRecordDate = DateValue(strRecordDate) & ""
             ' The escaped backslashes produce folder separators, so department "Plats" and date
             ' 1/1/1908 give "Plats\1908\Jan\01", with the month abbreviated in the current
             ' culture.
-            strRelativePath = strDeptFolder & "\" & Format(dtCurDateTime, "yyyy\\MMM\\dd")
+            strRelativePath = strDeptFolder & "\" & Format(dtRecordDate, "yyyy\\MMM\\dd")
 
             Do While drSrcImg.Read
                 intPageNumber = Val(drSrcImg("pagenum") & "")
-                strImageFileName = intPageNumber.ToString.PadLeft(4, "0")
+                strPageNumber = intPageNumber.ToString.PadLeft(4, "0")
 
                 ' Source files sit in folders of 1024 objects each: object 5000 gives Int(5000 /
                 ' 1024) = 4, so its file is looked for under the image path plus "\4".
-                lngImageID = Val(drSrcImg("objectid") & "")
-                blnIsPrimary = False
+                lngObjectID = Val(drSrcImg("objectid") & "")
+                blnCopyFailed = False
 
                 ' Build the original image path
-                strNewPath = strImagePath & "\" & Int(lngImageID / 1024)
+                strSrcFolder = strImagePath & "\" & Int(lngObjectID / 1024)
 
                 ' This default name, such as "DocNumber-0003.tif", is what the Images row gets
                 ' when no matching file is found, because the loop below restores it for every
                 ' non-matching file.
-                strLegalDesc = strDocNumber & "-" & intPageNumber.ToString.PadLeft(4, "0") & ".tif"
+                strImageFileName = strDocNumber & "-" & intPageNumber.ToString.PadLeft(4, "0") & ".tif"
 
                 UpdateStatus("Converting images for doc " & strDocNumber, False)
 
                 ' Get the images associated with this doc
-                If Directory.Exists(strNewPath) Then
-                    drImg = New DirectoryInfo(strNewPath)
+                If Directory.Exists(strSrcFolder) Then
+                    drImg = New DirectoryInfo(strSrcFolder)
                     Dim fis As FileInfo() = drImg.GetFiles("*.bin", SearchOption.TopDirectoryOnly)
                     For Each fiPath In fis
                         ' Get the image file name
-                        strLegalDesc = fiPath.Name
+                        strImageFileName = fiPath.Name
                         ' Now compare to the object id value
-                        If Val(strLegalDesc) = drSrcImg("objectid") Then
+                        If Val(strImageFileName) = drSrcImg("objectid") Then
                             ' Build the destination file name
-                            strLegalDesc = strLegalDesc.Substring(0, strLegalDesc.LastIndexOf("."))
-                            strLegalDesc = strDocNumber & "-" & intPageNumber.ToString.PadLeft(4, "0") & ".tif"
+                            strImageFileName = strImageFileName.Substring(0, strImageFileName.LastIndexOf("."))
+                            strImageFileName = strDocNumber & "-" & intPageNumber.ToString.PadLeft(4, "0") & ".tif"
 
                             ' Build the destination path
                             strDest = strResourcePath & strRelativePath
@@ -356,43 +356,43 @@ Partial Public Class frmMain
                             If File.Exists(fiPath.FullName) Then
                                 ' Copy the image to the new directory
                                 If radCopy.Checked Then
-                                    If File.Exists(strDest & "\" & strLegalDesc) Then
+                                    If File.Exists(strDest & "\" & strImageFileName) Then
                                         Try
-                                            File.Copy(fiPath.FullName, strDest & "\" & strLegalDesc, True)
+                                            File.Copy(fiPath.FullName, strDest & "\" & strImageFileName, True)
                                         Catch ex As Exception
-                                            WriteLogEntry("Overwriting file " & strLegalDesc)
-                                            blnIsPrimary = True
+                                            WriteLogEntry("Overwriting file " & strImageFileName)
+                                            blnCopyFailed = True
                                         End Try
                                     Else
-                                        File.Copy(fiPath.FullName, strDest & "\" & strLegalDesc, True)
+                                        File.Copy(fiPath.FullName, strDest & "\" & strImageFileName, True)
                                     End If
                                 ElseIf radCopySkip.Checked Then
                                     Try
                                         ' Without the overwrite flag, File.Copy throws when the
                                         ' target exists; every failure is logged here as an
                                         ' existing file.
-                                        File.Copy(fiPath.FullName, strDest & "\" & strLegalDesc)
+                                        File.Copy(fiPath.FullName, strDest & "\" & strImageFileName)
                                     Catch ex As Exception
-                                        WriteLogEntry(strLegalDesc & " image file already exists")
-                                        blnIsPrimary = True
+                                        WriteLogEntry(strImageFileName & " image file already exists")
+                                        blnCopyFailed = True
                                     End Try
                                 Else
                                     Try
                                         ' The move branch runs when neither copy option is
                                         ' checked; if the move fails, the source file stays where
                                         ' it was.
-                                        File.Move(fiPath.FullName, strDest & "\" & strLegalDesc)
+                                        File.Move(fiPath.FullName, strDest & "\" & strImageFileName)
                                     Catch ex As Exception
-                                        WriteLogEntry(strLegalDesc & " image file already exists")
-                                        blnIsPrimary = True
+                                        WriteLogEntry(strImageFileName & " image file already exists")
+                                        blnCopyFailed = True
                                     End Try
                                 End If
 
                                 ' Annotations are applied to the destination file only when the
                                 ' copy or move above placed it.
-                                If chkConvertAnnotations.Checked AndAlso Not blnIsPrimary Then
+                                If chkConvertAnnotations.Checked AndAlso Not blnCopyFailed Then
                                     Try
-                                        axAnn.AddAnnotations(lngImageID, strDest & "\" & strLegalDesc, True)
+                                        axAnn.AddAnnotations(lngObjectID, strDest & "\" & strImageFileName, True)
                                     Catch ex As Exception
                                         WriteLogEntry(strDocNumber & "> Error converting annotations: " & fiPath.FullName)
                                     End Try
@@ -403,7 +403,7 @@ Partial Public Class frmMain
                             ' Only the first matching file is handled for each page.
                             Exit For
                         Else
-                            strLegalDesc = strDocNumber & "-" & intPageNumber.ToString.PadLeft(4, "0") & ".tif"
+                            strImageFileName = strDocNumber & "-" & intPageNumber.ToString.PadLeft(4, "0") & ".tif"
                         End If
                     Next
                 Else
@@ -411,18 +411,18 @@ Partial Public Class frmMain
                 End If
 
                 ' Save the image's information into the DB
-                lngNumImages = GetImageID(condest, lngDocID, strLegalDesc)
-                If lngNumImages = 0 Then
-                    strFilename = "INSERT INTO Images ([DocID], [RelativePath], [FileName], [PageNumber]) " & _
+                lngImageID = GetImageID(condest, lngDocID, strImageFileName)
+                If lngImageID = 0 Then
+                    strSQL = "INSERT INTO Images ([DocID], [RelativePath], [FileName], [PageNumber]) " & _
                                     "VALUES (" & _
                                     lngDocID & ", " & _
                                     "'" & SqlSafe(strRelativePath) & "', " & _
-                                    "'" & SqlSafe(strLegalDesc) & "', " & _
+                                    "'" & SqlSafe(strImageFileName) & "', " & _
                                     intPageNumber & ")"
-                    ctlDest.CommandText = strFilename
+                    ctlDest.CommandText = strSQL
                     ctlDest.ExecuteNonQuery()
                 Else
-                    WriteLogEntry("Image table record exists for FileName " & strLegalDesc)
+                    WriteLogEntry("Image table record exists for FileName " & strImageFileName)
                 End If
             Loop
             drSrcImg.Close()

@@ -15,11 +15,11 @@ Partial Public Class frmMain
     ''' in Images.
     ''' </summary>
     Sub ConvertRealArchive(ByVal conSrc As OleDbConnection, ByVal condest As OleDbConnection)
-        Dim copyCommand As OleDbCommand = New OleDbCommand
-        Dim conImagesSrc As OleDbCommand = New OleDbCommand
+        Dim docsCommand As OleDbCommand = New OleDbCommand
+        Dim pagesCommand As OleDbCommand = New OleDbCommand
         Dim scmdsrc As OleDbCommand = New OleDbCommand
         Dim initialcommand As OleDbCommand = New OleDbCommand
-        Dim convertAnnotations As Boolean
+        Dim CopyFailed As Boolean
 
         Dim annotations As AXAnnotations = New AXAnnotations
         Dim idrDocs As OleDbDataReader
@@ -34,9 +34,9 @@ Partial Public Class frmMain
         Dim Department As String
         Dim instrument As String
 
-        Dim currDate As Date
+        Dim RecordDateValue As Date
         Dim PageNumber As Integer
-        Dim sequence As Integer
+        Dim NumberOfPages As Integer
         Dim ExistingDocID As Integer
         Dim DocID As Integer
         Dim ImageID As Integer
@@ -44,42 +44,40 @@ Partial Public Class frmMain
         Dim InstrumentID As Integer
         Dim DeptInstrumentID As Integer
         Dim ObjectID As Integer
-        Dim NumberOfPages As Integer
-        Dim App_ID As Integer
-        Dim Dest_ID As Integer
+        Dim SrcDocID As Integer
+        Dim ImagePathID As Integer
+        Dim AnnPathID As Integer
 
         Dim FileNumber As String = String.Empty
         Dim Book As String = String.Empty
         Dim BookPg As String = String.Empty
-        Dim StringDate As String
+        Dim PageString As String
         Dim Sender As String
         Dim SenderAddress As String
         Dim newpath As String
 
         Dim strField1 As String
-        Dim strField2 As String
+        Dim RecordDate As String
         Dim strField3 As String
-        Dim strField4 As String
-        Dim strField5 As String
 
         Dim sqlQuery As String
         Dim AppPath As String
-        Dim DestPath As String
+        Dim AnnPath As String
         Dim contdirpath As String
         Dim pth As String
 
         ' Val turns non-numeric text into 0, which is then used as the pathid as is. An empty box
         ' falls back to 1, and to 2 for the destination below.
         If txtSrcImages.Text <> "" Then
-            App_ID = Val(txtSrcImages.Text & "")
+            ImagePathID = Val(txtSrcImages.Text & "")
         Else
-            App_ID = 1
+            ImagePathID = 1
         End If
 
         If txtAnnPath.Text <> "" Then
-            Dest_ID = Val(txtAnnPath.Text & "")
+            AnnPathID = Val(txtAnnPath.Text & "")
         Else
-            Dest_ID = 2
+            AnnPathID = 2
         End If
 
         DocNumber = txtDocNumber.Text + String.Empty
@@ -98,8 +96,8 @@ Partial Public Class frmMain
         End If
 
 
-        copyCommand.Connection = conSrc
-        conImagesSrc.Connection = conSrc
+        docsCommand.Connection = conSrc
+        pagesCommand.Connection = conSrc
         scmdsrc.Connection = conSrc
 
         initialcommand.Connection = condest
@@ -108,32 +106,31 @@ Partial Public Class frmMain
         initialInstruments = GetInstruments(condest)
 
         sqlQuery = ("SELECT * FROM xtender." & sDTname)
-        copyCommand.CommandText = sqlQuery
-        idrDocs = copyCommand.ExecuteReader
+        docsCommand.CommandText = sqlQuery
+        idrDocs = docsCommand.ExecuteReader
         While idrDocs.Read
 
-            ' Holds the source docid, which keys the page query further down.
-            NumberOfPages = (Val(idrDocs.Item("docid") & ""))
+            SrcDocID = Val(idrDocs.Item("docid") & "")
 
             strField1 = Trim(idrDocs.Item("field1") & String.Empty)
-            strField2 = (idrDocs.Item("field2") & String.Empty)
-            If Not String.IsNullOrEmpty(strField2) Then
+            RecordDate = idrDocs.Item("field2") & String.Empty
+            If Not String.IsNullOrEmpty(RecordDate) Then
                 ' Dates that fail to parse, or fall in 1800 or earlier, are logged and replaced
                 ' with 1/1/1908. An empty field gets the same default without a log entry. The
                 ' value is kept as text in the current culture's date format.
-                If IsDate(strField2) AndAlso Year(DateValue(strField2)) > 1800 Then
-                    currDate = DateValue(strField2)
-                    strField2 = currDate.ToShortDateString()
+                If IsDate(RecordDate) AndAlso Year(DateValue(RecordDate)) > 1800 Then
+                    RecordDateValue = DateValue(RecordDate)
+                    RecordDate = RecordDateValue.ToShortDateString()
                 Else
-                    WriteLogEntry(strField1 & "> invalid record date " & strField2 & ". Defaulting to 1/1/1908.")
-                    strField2 = DateValue("1/1/1908")
+                    WriteLogEntry(strField1 & "> invalid record date " & RecordDate & ". Defaulting to 1/1/1908.")
+                    RecordDate = DateValue("1/1/1908")
                 End If
             Else
-                strField2 = DateValue("1/1/1908")
+                RecordDate = DateValue("1/1/1908")
             End If
             strField3 = ""
-            strField4 = (idrDocs.Item("field3") & "")
-            strField5 = (idrDocs.Item("field4") & "")
+            Book = idrDocs.Item("field3") & ""
+            BookPg = idrDocs.Item("field4") & ""
 
             If cboDepartments.Text <> "" Then
                 DeptID = GetDeptID(condest, cboDepartments.Text)
@@ -142,7 +139,7 @@ Partial Public Class frmMain
             End If
 
             ' numobjects is stored as the document's page count.
-            sequence = (Val(idrDocs.Item("numobjects") & ""))
+            NumberOfPages = Val(idrDocs.Item("numobjects") & "")
 
             DocNumber = strField1
             ' DocNumber is cut to 20 characters before both the lookup and the insert. Source
@@ -158,7 +155,7 @@ Partial Public Class frmMain
             ' department-instrument link. An existing one only receives the rows written below.
             If ExistingDocID = 0 Then
                 'insert initial values
-                sqlQuery = "INSERT INTO Documents (DocNumber, DepartmentID, Pages, RecordDateTime, FileNumber, CreateDateTime) VALUES ('" & SqlSafe(DocNumber) & "', " & DeptID & ", " & sequence & ", '" & strField2 & "', '" & FileNumber & "', '" & Now.ToShortDateString() & " " & Now.ToShortTimeString() & "')"
+                sqlQuery = "INSERT INTO Documents (DocNumber, DepartmentID, Pages, RecordDateTime, FileNumber, CreateDateTime) VALUES ('" & SqlSafe(DocNumber) & "', " & DeptID & ", " & NumberOfPages & ", '" & RecordDate & "', '" & FileNumber & "', '" & Now.ToShortDateString() & " " & Now.ToShortTimeString() & "')"
                 initialcommand.CommandText = sqlQuery
                 initialcommand.ExecuteNonQuery()
 
@@ -203,17 +200,17 @@ Partial Public Class frmMain
             End If
 
             ' add the new additional info
-            sqlQuery = "INSERT INTO DocInstruments ([DocID], [InstrumentID], [Book], [Page], [IsPrimary]) VALUES (" & DocID & ", " & InstrumentID & ", '" & SqlSafe(strField4) & "', '" & SqlSafe(strField5) & "', " & 1 & ")"
+            sqlQuery = "INSERT INTO DocInstruments ([DocID], [InstrumentID], [Book], [Page], [IsPrimary]) VALUES (" & DocID & ", " & InstrumentID & ", '" & SqlSafe(Book) & "', '" & SqlSafe(BookPg) & "', " & 1 & ")"
             initialcommand.CommandText = sqlQuery
             initialcommand.ExecuteNonQuery()
 
 
-            sqlQuery = "SELECT * FROM xtender." & sDLname & " WHERE DocID = " & NumberOfPages & " ORDER BY ObjectID"
-            conImagesSrc.CommandText = sqlQuery
+            sqlQuery = "SELECT * FROM xtender." & sDLname & " WHERE DocID = " & SrcDocID & " ORDER BY ObjectID"
+            pagesCommand.CommandText = sqlQuery
 
             ' This reader opens while idrDocs is still open on conSrc, and scmdsrc also runs there
             ' inside the loop. The source connection has to allow several active commands.
-            idrPages = conImagesSrc.ExecuteReader
+            idrPages = pagesCommand.ExecuteReader
 
             'get the source Directory
             sqlQuery = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
@@ -222,29 +219,29 @@ Partial Public Class frmMain
 
 
             Department = GetDeptName(condest, DocID)
-            sqlQuery = ("SELECT path FROM xtender.ae_paths WHERE pathid = " & App_ID)
+            sqlQuery = "SELECT path FROM xtender.ae_paths WHERE pathid = " & ImagePathID
             scmdsrc.CommandText = sqlQuery
             AppPath = scmdsrc.ExecuteScalar & "\" & ImageFolder & "\0"
 
 
-            sqlQuery = ("SELECT path FROM xtender.ae_paths WHERE pathid = " & Dest_ID)
+            sqlQuery = "SELECT path FROM xtender.ae_paths WHERE pathid = " & AnnPathID
             scmdsrc.CommandText = sqlQuery
-            DestPath = scmdsrc.ExecuteScalar & "\0"
-            annotations.AnnotationsPath = DestPath
+            AnnPath = scmdsrc.ExecuteScalar & "\0"
+            annotations.AnnotationsPath = AnnPath
 
-            currDate = (DateValue(strField2) & "")
+            RecordDateValue = DateValue(RecordDate)
             ' The doubled backslashes become literal ones in the .NET date format. Department
             ' "Sales" and 5 March 2009 give "Sales\2009\Mar\05". MMM uses the current culture's
             ' month abbreviations.
-            newpath = Department & "\" & Format(currDate, "yyyy\\MMM\\dd")
+            newpath = Department & "\" & Format(RecordDateValue, "yyyy\\MMM\\dd")
 
             While idrPages.Read
                 PageNumber = (Val(idrPages.Item("pagenum") & ""))
-                StringDate = PageNumber.ToString().PadLeft(4, "0")
+                PageString = PageNumber.ToString().PadLeft(4, "0")
 
-                'get all the bin files in APP_ID and move them to the new path in Docs.
+                'get all the bin files in ImagePathID and move them to the new path in Docs.
                 ObjectID = (Val(idrPages.Item("objectid") & ""))
-                convertAnnotations = False
+                CopyFailed = False
 
                 ' Source files sit in subfolders of 1024 object IDs each. ObjectID 5000 gives
                 ' Int(4.88) = 4, so the path ends in "\0\4".
@@ -274,7 +271,7 @@ Partial Public Class frmMain
                                             File.Copy(bin.FullName, FullImageFolder & "\" & originalFileName, True)
                                         Catch ex As Exception
                                             WriteLogEntry("Overwriting file " & originalFileName)
-                                            convertAnnotations = True
+                                            CopyFailed = True
                                         End Try
                                     Else
                                         File.Copy(bin.FullName, FullImageFolder & "\" & originalFileName, True)
@@ -285,7 +282,7 @@ Partial Public Class frmMain
                                         File.Copy(bin.FullName, FullImageFolder & "\" & originalFileName)
                                     Catch ex As Exception
                                         WriteLogEntry(originalFileName & " image file already exists")
-                                        convertAnnotations = True
+                                        CopyFailed = True
                                     End Try
 
                                 Else
@@ -293,10 +290,10 @@ Partial Public Class frmMain
                                         File.Move(bin.FullName, FullImageFolder & "\" & originalFileName)
                                     Catch ex As Exception
                                         WriteLogEntry(originalFileName & " image file already exists")
-                                        convertAnnotations = True
+                                        CopyFailed = True
                                     End Try
                                 End If
-                                If chkConvertAnnotations.Checked AndAlso Not convertAnnotations Then
+                                If chkConvertAnnotations.Checked AndAlso Not CopyFailed Then
                                     Try
                                         annotations.AddAnnotations(ObjectID, FullImageFolder & "\" & originalFileName, True)
                                     Catch ex As Exception
@@ -334,8 +331,8 @@ Partial Public Class frmMain
 
         End While
         idrDocs.Close()
-        copyCommand.Dispose()
-        conImagesSrc.Dispose()
+        docsCommand.Dispose()
+        pagesCommand.Dispose()
         scmdsrc.Dispose()
         initialcommand.Dispose()
     End Sub

@@ -22,14 +22,14 @@ Partial Public Class frmMain
         Dim DT As OleDbDataReader
         Dim DL As OleDbDataReader
         Dim myInstruments As DataTable
-        Dim ModDate As String
-        Dim Dept, DocNumber, Field2, Field1, RecordDate, filenumber, ImageFolderName As String
-        Dim InstrumentID, DocID, DeptID, DeptInstID, PageNumber, ImageID, MapIndexID, PathID, ObjectID As Integer
+        Dim RecordDate As String
+        Dim Dept, DocNumber, Field2, Field1, ImageFileName, filenumber, ImageFolderName As String
+        Dim InstrumentID, DocID, DeptID, DeptInstID, PageNumber, ImageID, AnnPathID, PathID, ObjectID As Integer
         Dim SrcDocID, ExistingDocID, PageCount As Integer
         Dim RelativePath As String = String.Empty
         Dim DocNumberMask As String = String.Empty
-        Dim DeptName, Path, Field1Value, Field2Value, DocType, CFolderName, SrcPath, AnnPath, PageString As String
-        Dim bFolderMissing As Boolean
+        Dim DeptName, Path, Field1Value, Field2Value, DocType, ImagesPath, SrcPath, AnnPath, PageString As String
+        Dim bCopyFailed As Boolean
         Dim axa As New AXAnnotations
 
 
@@ -41,9 +41,9 @@ Partial Public Class frmMain
         End If
 
         If txtAnnPath.Text <> "" Then
-            MapIndexID = Val(txtAnnPath.Text & "")
+            AnnPathID = Val(txtAnnPath.Text & "")
         Else
-            MapIndexID = 2  'defaulting to 2 as variable needs a value
+            AnnPathID = 2  'defaulting to 2 as variable needs a value
         End If
 
         DocNumberMask = txtDocNumber.Text & String.Empty
@@ -59,9 +59,9 @@ Partial Public Class frmMain
         ' An unreadable date falls back to the fixed default, so every such document is filed
         ' under that one date folder.
         If IsDate(txtDate.Text) Then
-            ModDate = DateValue(txtDate.Text)
+            RecordDate = DateValue(txtDate.Text)
         Else
-            ModDate = DateValue("1/1/1908") 'using just a default date here, if invalid
+            RecordDate = DateValue("1/1/1908") 'using just a default date here, if invalid
         End If
 
         ImageFolderName = txtImageFolderName.Text & String.Empty
@@ -127,7 +127,7 @@ Partial Public Class frmMain
                 sSQL = "INSERT INTO Documents (DocNumber, DepartmentID, Pages, RecordDateTime, FileNumber, CreateDateTime) VALUES (?, " &
                                             DeptID & ", " &
                                             PageCount & ", '" &
-                                            ModDate & "', '" &
+                                            RecordDate & "', '" &
                                             filenumber & "', '" &
                                             Now.ToShortDateString & " " & Now.ToShortTimeString & "')"
                 dst.CommandText = sSQL
@@ -186,7 +186,7 @@ Partial Public Class frmMain
             sSQL = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
             dst.CommandText = sSQL
             ' Images go under the resource path's Images folder.
-            CFolderName = dst.ExecuteScalar & "\Images\"
+            ImagesPath = dst.ExecuteScalar & "\Images\"
 
             DeptName = GetDeptName(condest, DocID)
 
@@ -195,28 +195,28 @@ Partial Public Class frmMain
             SrcPath = src3.ExecuteScalar & "\" & ImageFolderName & "\0"
 
 
-            sSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & MapIndexID
+            sSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & AnnPathID
             src3.CommandText = sSQL
             AnnPath = src3.ExecuteScalar & "\0"
             axa.AnnotationsPath = AnnPath
 
 
-            Dim ModFolderName As Date = CDate(DateValue(ModDate) & "")
+            Dim FolderDate As Date = DateValue(RecordDate)
             ' The format string's escaped backslashes make nested year, month-abbreviation and day
             ' folders under the department name.
-            Dim DestPath As String = DeptName & "\" & Format(ModFolderName, "yyyy\\MMM\\dd")
+            Dim DestPath As String = DeptName & "\" & Format(FolderDate, "yyyy\\MMM\\dd")
             While DL.Read
 
                 PageNumber = Val(DL("pagenum") & "")
                 PageString = PageNumber.ToString.PadLeft(4, "0"c)
                 ObjectID = Val(DL("objectid") & "")
-                bFolderMissing = False
+                bCopyFailed = False
 
 
                 ' Source images are grouped into subfolders of 1024 object IDs, so ObjectID 5000
                 ' gives 5000 / 1024 = 4.88, and Int makes that 4, i.e. folder ...\0\4.
                 Path = SrcPath & "\" & Int(ObjectID / 1024)
-                RecordDate = DocNumber & "-" & PageNumber.ToString.PadLeft(4, "0"c) & ".tif"
+                ImageFileName = DocNumber & "-" & PageNumber.ToString.PadLeft(4, "0"c) & ".tif"
 
 
                 UpdateStatus("Converting images for doc " & DocNumber, False)
@@ -224,22 +224,22 @@ Partial Public Class frmMain
                 If Directory.Exists(Path) Then
                     Dim dI As New IO.DirectoryInfo(Path)
                     Dim fI As IO.FileInfo
-                    Dim fCount As IO.FileInfo()
-                    fCount = dI.GetFiles("*.bin", SearchOption.TopDirectoryOnly)
+                    Dim BinFiles As IO.FileInfo()
+                    BinFiles = dI.GetFiles("*.bin", SearchOption.TopDirectoryOnly)
 
                     'search the directory for a matching object ID
 
-                    For Each fI In fCount
-                        RecordDate = fI.Name
+                    For Each fI In BinFiles
+                        ImageFileName = fI.Name
                         ' Val reads only the leading number of the file name, so "5000.bin" gives
                         ' 5000 to compare with the row's object ID.
-                        If CDbl(Val(RecordDate)) = DL("objectid") Then
+                        If Val(ImageFileName) = DL("objectid") Then
 
-                            RecordDate = RecordDate.Substring(0, RecordDate.LastIndexOf("."))
+                            ImageFileName = ImageFileName.Substring(0, ImageFileName.LastIndexOf("."))
                             ' Destination name is the document number plus the zero-padded page,
                             ' e.g. DocNumber "12-345" and page 7 give "12-345-0007.tif".
-                            RecordDate = DocNumber & "-" & PageNumber.ToString.PadLeft(4, "0"c) & ".tif"
-                            Dim destfolder As String = CFolderName & DestPath
+                            ImageFileName = DocNumber & "-" & PageNumber.ToString.PadLeft(4, "0"c) & ".tif"
+                            Dim destfolder As String = ImagesPath & DestPath
                             If Not Directory.Exists(destfolder) Then
                                 Directory.CreateDirectory(destfolder)
                             End If
@@ -250,42 +250,42 @@ Partial Public Class frmMain
                                 ' destination file and logs it, and any other choice moves the
                                 ' source file.
                                 If radCopy.Checked Then
-                                    If File.Exists(destfolder & "\" & RecordDate) Then
+                                    If File.Exists(destfolder & "\" & ImageFileName) Then
 
                                         Try
-                                            File.Copy(fI.FullName, destfolder & "\" & RecordDate, True)
+                                            File.Copy(fI.FullName, destfolder & "\" & ImageFileName, True)
 
                                         Catch ex As Exception
-                                            WriteLogEntry("Overwriting file " & RecordDate)
-                                            bFolderMissing = True
+                                            WriteLogEntry("Overwriting file " & ImageFileName)
+                                            bCopyFailed = True
                                         End Try
 
                                     Else
-                                        File.Copy(fI.FullName, destfolder & "\" & RecordDate, True)
+                                        File.Copy(fI.FullName, destfolder & "\" & ImageFileName, True)
                                     End If
                                 ElseIf radCopySkip.Checked Then
 
                                     Try
-                                        File.Copy(fI.FullName, destfolder & "\" & RecordDate)
+                                        File.Copy(fI.FullName, destfolder & "\" & ImageFileName)
                                     Catch ex As Exception
-                                        WriteLogEntry(RecordDate & " image file already exists")
-                                        bFolderMissing = True
+                                        WriteLogEntry(ImageFileName & " image file already exists")
+                                        bCopyFailed = True
                                     End Try
                                 Else
 
                                     Try
-                                        File.Move(fI.FullName, destfolder & "\" & RecordDate)
+                                        File.Move(fI.FullName, destfolder & "\" & ImageFileName)
                                     Catch ex As Exception
-                                        WriteLogEntry(RecordDate & " image file already exists")
-                                        bFolderMissing = True
+                                        WriteLogEntry(ImageFileName & " image file already exists")
+                                        bCopyFailed = True
                                     End Try
                                 End If
 
                                 ' Annotations are written onto the destination file, so they are
                                 ' attempted only when the copy above placed it.
-                                If chkConvertAnnotations.Checked AndAlso Not bFolderMissing Then
+                                If chkConvertAnnotations.Checked AndAlso Not bCopyFailed Then
                                     Try
-                                        axa.AddAnnotations(ObjectID, destfolder & "\" & RecordDate, True)
+                                        axa.AddAnnotations(ObjectID, destfolder & "\" & ImageFileName, True)
                                     Catch ex As Exception
                                         WriteLogEntry(DocNumber & "> Error converting annotations: " & fI.FullName)
                                     End Try
@@ -302,7 +302,7 @@ Partial Public Class frmMain
                         Else
                             ' The name is reset on every non-matching file, so the Images row
                             ' below still gets the expected name when no .bin file matches.
-                            RecordDate = DocNumber & "-" & PageNumber.ToString.PadLeft(4, "0"c) & ".tif"
+                            ImageFileName = DocNumber & "-" & PageNumber.ToString.PadLeft(4, "0"c) & ".tif"
                         End If
 
                     Next
@@ -311,7 +311,7 @@ Partial Public Class frmMain
                 End If
 
                 'image entry is the same for migration and byte copy - just done in one loop
-                ImageID = GetImageID(condest, DocID, RecordDate)
+                ImageID = GetImageID(condest, DocID, ImageFileName)
                 If ImageID = 0 Then
                     sSQL = "INSERT INTO Images ([DocID], [RelativePath], [FileName], [PageNumber]) VALUES (" & DocID & ", ?, ?, " & PageNumber & ")"
                     dst.CommandText = sSQL
@@ -319,11 +319,11 @@ Partial Public Class frmMain
                     ' These must be added in the order RelativePath, then FileName, to match the
                     ' placeholders.
                     dst.Parameters.AddWithValue("?", DestPath)
-                    dst.Parameters.AddWithValue("?", RecordDate)
+                    dst.Parameters.AddWithValue("?", ImageFileName)
                     dst.ExecuteNonQuery()
                     dst.Parameters.Clear()
                 Else
-                    WriteLogEntry("Image table record exists for FileName " & RecordDate)
+                    WriteLogEntry("Image table record exists for FileName " & ImageFileName)
                 End If
             End While
             DL.Close()
