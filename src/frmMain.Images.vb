@@ -14,13 +14,13 @@ Partial Public Class frmMain
         Dim cmdTemp As New OleDbCommand
         Dim cmdTemp2 As New OleDbCommand
         Dim cmdSrc As New OleDbCommand
-        Dim cmdConnectSource As New OleDbCommand
+        Dim cmdEventLog As New OleDbCommand
         Dim daTemp As OleDbDataAdapter
         Dim rdrTemp As OleDbDataReader
         Dim dtTemp As DataTable
         Dim drTemp As DataRow
         Dim sTemp As String
-        Dim sTemp2 As String
+        Dim sDeptName As String
         Dim sTemp3 As String
         Dim sTemp4 As String
         Dim sTemp5 As String
@@ -38,8 +38,8 @@ Partial Public Class frmMain
         Dim sSourceAppPath As String
         Dim sDestAppPath As String
         Dim sDeptPath As String
-        Dim sAppName As String
-        Dim sRecType As String
+        Dim sInstrumentName As String
+        Dim sDocNumber As String
         Dim sLinkItemID As String
         Dim iPageNum As Integer
         Dim iImgCnt As Integer
@@ -47,14 +47,13 @@ Partial Public Class frmMain
         Dim sSearchPath As String
         Dim sDestFileName As String
         Dim sDestRelativePath As String
-        Dim sDestFullPath As String
         Dim sAnnPath As String
         Dim dTemp2 As Date
         Dim bFileExists As Boolean
-        Dim bAddingFile As Boolean
+        Dim bCopyFailed As Boolean
         Dim oAnnotations As New AXAnnotations
         Dim iAnnFileID As Integer
-        Dim iAnnObjID As Integer
+        Dim iObjectID As Integer
         Dim iAnnOneImage As Integer
 
         daTemp = New OleDbDataAdapter
@@ -67,7 +66,7 @@ Partial Public Class frmMain
         cmdTemp2.Connection = conSrc
         cmdTemp.Connection = conDest
         cmdSrc.Connection = conSrc
-        cmdConnectSource.Connection = conDest
+        cmdEventLog.Connection = conDest
 
         'Gets the path to the new application
         sTemp = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
@@ -95,27 +94,27 @@ Partial Public Class frmMain
 
         While rdrTemp.Read
             ' Appending "" turns a DBNull into an empty string.
-            sRecType = rdrTemp.Item("DocNumber") & ""
+            sDocNumber = rdrTemp.Item("DocNumber") & ""
             ' pagenum, objectid and numobjects are assigned without a null check, so a DBNull in
             ' any of them throws and ends the loop.
             iPageNum = rdrTemp.Item("pagenum")
-            iAnnObjID = rdrTemp.Item("objectid")
-            sAppName = rdrTemp.Item("InstrumentType") & ""
+            iObjectID = rdrTemp.Item("objectid")
+            sInstrumentName = rdrTemp.Item("InstrumentType") & ""
             ' The time part of RecordDate is dropped, so the date only picks the day folder. A
             ' RecordDate that is not a date falls back to 1/1/1900, as for a new document below.
             If IsDate(rdrTemp.Item("RecordDate")) Then dTemp = DateValue(rdrTemp.Item("RecordDate")) & "" Else dTemp = DateValue("1/1/1900")
             iImgCnt = rdrTemp.Item("numobjects")
 
-            bAddingFile = False
+            bCopyFailed = False
             ' Images sit in subfolders of 1024 objects each, numbered by objectid divided by 1024
             ' and rounded down. For example, objectid 5000 gives Int(4.88) = 4, so the folder is
             ' ...\RECORDER\0\4.
-            sDestFullPath = sSourceAppPath & "\" & CType(Int(iAnnObjID / 1024), String)
+            sSearchPath = sSourceAppPath & "\" & CType(Int(iObjectID / 1024), String)
 
-            UpdateStatus("Converting images for doc " & sRecType, False)
-            If Directory.Exists(sDestFullPath) Then
+            UpdateStatus("Converting images for doc " & sDocNumber, False)
+            If Directory.Exists(sSearchPath) Then
                 Dim sFile As FileInfo
-                For Each sFile In (New DirectoryInfo(sDestFullPath)).GetFiles("*.bin", SearchOption.TopDirectoryOnly)
+                For Each sFile In (New DirectoryInfo(sSearchPath)).GetFiles("*.bin", SearchOption.TopDirectoryOnly)
                     sDestFileName = sFile.Name
                     ' Val reads only the leading digits, so "5000.bin" compares as 5000. Only the
                     ' file whose numeric name equals this row's objectid is converted.
@@ -123,7 +122,7 @@ Partial Public Class frmMain
                         sDestFileName = sDestFileName.Substring(0, sDestFileName.LastIndexOf("."))
 
                         'Gets the doc id or creates a new doc if one doesn't exist
-                        iDocID = GetDocID(conDest, sRecType)
+                        iDocID = GetDocID(conDest, sDocNumber)
 
                         'This determines if a document id needs to be created.
                         If iDocID = 0 Then
@@ -146,31 +145,31 @@ Partial Public Class frmMain
 
                             ' Dates are put into the SQL text through the machine's current
                             ' culture format, so the destination database must accept that format.
-                            sTemp = "INSERT INTO Documents (DocNumber, DepartmentID, RecordDateTime, CreateDateTime) VALUES ('" & SqlSafe(sRecType) & "', " & _
+                            sTemp = "INSERT INTO Documents (DocNumber, DepartmentID, RecordDateTime, CreateDateTime) VALUES ('" & SqlSafe(sDocNumber) & "', " & _
                                     iDeptID & ", '" & dTemp & "', '" & Now.ToShortDateString & " " & Now.ToShortTimeString & "')"
                             cmdTemp.CommandText = sTemp
                             Try
                                 cmdTemp.ExecuteNonQuery()
 
                                 'Adds the instrument if it doesn't exist in the database.
-                                iDocID = GetDocID(conDest, sRecType)
-                                iInstrumentID = GetInstrumentID(conDest, sAppName)
+                                iDocID = GetDocID(conDest, sDocNumber)
+                                iInstrumentID = GetInstrumentID(conDest, sInstrumentName)
 
                                 ' An ID of 0 means no instrument has this name yet. After the
                                 ' insert, the ID is read back by name.
                                 If iInstrumentID = 0 Then
                                     sTemp = "INSERT INTO Instruments ([Name], [IsDocumentType], [Active], [CanRelease]) Values ('" & _
-                                             SqlSafe(sAppName) & "', " & 1 & ", " & 1 & ", " & 0 & ")"
+                                             SqlSafe(sInstrumentName) & "', " & 1 & ", " & 1 & ", " & 0 & ")"
                                     cmdTemp.CommandText = sTemp
                                     cmdTemp.ExecuteNonQuery()
 
-                                    iInstrumentID = GetInstrumentID(conDest, sAppName)
+                                    iInstrumentID = GetInstrumentID(conDest, sInstrumentName)
 
                                 End If
 
                                 'Adds the event log entry
                                 If cboApplication.Text = "REAL_EST" Then
-                                    sTemp = "SELECT field2 FROM xtender.ae_dt2 WHERE field1 = '" & SqlSafe(sRecType) & "'"
+                                    sTemp = "SELECT field2 FROM xtender.ae_dt2 WHERE field1 = '" & SqlSafe(sDocNumber) & "'"
                                     cmdSrc.CommandText = sTemp
                                     sTemp = cmdSrc.ExecuteScalar() & ""
                                 Else
@@ -184,10 +183,10 @@ Partial Public Class frmMain
                                          "'Document was converted into Document Pro.', " & 2 & ", " & _
                                          iDocID & ", '" & GetMachineName() & "')"
 
-                                ' cmdConnectSource runs on the destination connection, so the
+                                ' cmdEventLog runs on the destination connection, so the
                                 ' EventLog row is written to the new system.
-                                cmdConnectSource.CommandText = sTemp3
-                                cmdConnectSource.ExecuteNonQuery()
+                                cmdEventLog.CommandText = sTemp3
+                                cmdEventLog.ExecuteNonQuery()
 
                                 'Creates the document instrument
                                 sTemp = "INSERT INTO DocInstruments ([DocID], [InstrumentID], [Book], [IsPrimary]) VALUES (" & _
@@ -195,10 +194,10 @@ Partial Public Class frmMain
                                 cmdTemp.CommandText = sTemp
                                 cmdTemp.ExecuteNonQuery()
 
-                                WriteLogEntry("Document " & sRecType & " added for image " & sFile.Name)
+                                WriteLogEntry("Document " & sDocNumber & " added for image " & sFile.Name)
 
                             Catch ex As Exception
-                                WriteLogEntry("Could not complete document creation for document " & sRecType)
+                                WriteLogEntry("Could not complete document creation for document " & sDocNumber)
                                 ' The page is left where it is, with no Images row, for a document
                                 ' that could not be completed.
                                 Exit For
@@ -208,12 +207,12 @@ Partial Public Class frmMain
                         ' Each page gets a file name of the document number plus a four-digit page
                         ' number. For example, document R123 page 7 becomes R123-0007.tif. PadLeft
                         ' never truncates, so page 12345 stays five digits.
-                        sDestFileName = sRecType & "-" & iPageNum.ToString.PadLeft(4, "0"c) & ".tif"
-                        sTemp2 = GetDeptName(conDest, iDocID)
+                        sDestFileName = sDocNumber & "-" & iPageNum.ToString.PadLeft(4, "0"c) & ".tif"
+                        sDeptName = GetDeptName(conDest, iDocID)
                         ' In a .NET date format, "\\" is an escaped backslash, so this gives
                         ' folders such as Recorder\2012\Mar\05. The month abbreviation follows the
                         ' current culture. sTemp3 is also stored as the Images RelativePath.
-                        sTemp3 = sTemp2 & "\" & Format(dTemp, "yyyy\\MMM\\dd")
+                        sTemp3 = sDeptName & "\" & Format(dTemp, "yyyy\\MMM\\dd")
                         sTemp4 = sDestAppPath & sTemp3
 
                         ' Pages is set to the source numobjects value rather than counted. It is
@@ -225,7 +224,7 @@ Partial Public Class frmMain
                             Try
                                 cmdTemp.ExecuteNonQuery()
                             Catch exVersion As Exception
-                                WriteLogEntry("Couldn't increment pages for " & sRecType)
+                                WriteLogEntry("Couldn't increment pages for " & sDocNumber)
                             End Try
 
                             iCurDocID = iDocID
@@ -246,7 +245,7 @@ Partial Public Class frmMain
                                         File.Copy(sFile.FullName, sTemp4 & "\" & sDestFileName, True)
                                     Catch exMoveOverwrite As Exception
                                         WriteLogEntry("Overwriting file " & sDestFileName)
-                                        bAddingFile = True
+                                        bCopyFailed = True
                                     End Try
                                 Else
                                     File.Copy(sFile.FullName, sTemp4 & "\" & sDestFileName, True)
@@ -256,7 +255,7 @@ Partial Public Class frmMain
                                     File.Copy(sFile.FullName, sTemp4 & "\" & sDestFileName)
                                 Catch exMoveSkipIfExists As Exception
                                     WriteLogEntry(sDestFileName & " image file already exists")
-                                    bAddingFile = True
+                                    bCopyFailed = True
                                 End Try
                             Else
                                 ' Move mode removes the source file. File.Move throws if the
@@ -265,26 +264,26 @@ Partial Public Class frmMain
                                     File.Move(sFile.FullName, sTemp4 & "\" & sDestFileName)
                                 Catch ex As Exception
                                     WriteLogEntry(sDestFileName & " image file already exists")
-                                    bAddingFile = True
+                                    bCopyFailed = True
                                 End Try
                             End If
 
                             'Moves the annotations into the archive
-                            If chkConvertAnnotations.Checked AndAlso Not bAddingFile Then
+                            If chkConvertAnnotations.Checked AndAlso Not bCopyFailed Then
                                 Try
                                     ' The rotate flag is always True here. ConvertImages takes it
                                     ' from chkRotateAnnotation instead.
-                                    oAnnotations.AddAnnotations(iAnnObjID, sTemp4 & "\" & sDestFileName, True)
+                                    oAnnotations.AddAnnotations(iObjectID, sTemp4 & "\" & sDestFileName, True)
                                 Catch exAnn As Exception
-                                    WriteLogEntry(sRecType & "> Error converting annotations for " & sFile.FullName & ": " & exAnn.ToString)
+                                    WriteLogEntry(sDocNumber & "> Error converting annotations for " & sFile.FullName & ": " & exAnn.ToString)
                                 End Try
                             End If
                         Else
-                            WriteLogEntry(sRecType & "> File not found: " & sFile.FullName)
+                            WriteLogEntry(sDocNumber & "> File not found: " & sFile.FullName)
                         End If
 
                         ' The Images row is added only when the copy or move did not fail.
-                        If Not bAddingFile Then
+                        If Not bCopyFailed Then
                             'Inserts the image id
                             sTemp = "INSERT INTO Images ([DocID], [RelativePath], [FileName], [PageNumber]) VALUES (" & _
                                     iDocID & ", '" & SqlSafe(sTemp3) & "', '" & SqlSafe(sDestFileName) & "', " & iPageNum & ")"
@@ -307,7 +306,7 @@ Partial Public Class frmMain
         cmdTemp.Dispose()
         cmdTemp2.Dispose()
         cmdSrc.Dispose()
-        cmdConnectSource.Dispose()
+        cmdEventLog.Dispose()
         rdrTemp.Close()
 
     End Sub
@@ -322,18 +321,16 @@ Partial Public Class frmMain
         Dim cmdTemp As New OleDbCommand
         Dim cmdTemp2 As New OleDbCommand
         Dim cmdSrc As New OleDbCommand
-        Dim cmdConnectSource As New OleDbCommand
+        Dim cmdEventLog As New OleDbCommand
         Dim daTemp As OleDbDataAdapter
         Dim rdrTemp As OleDbDataReader
         Dim dtTemp As DataTable
         Dim drTemp As DataRow
         Dim sTemp As String
-        Dim sTemp2 As String    'Keeps track of the dept name
-        Dim sTemp3 As String    'Keeps track of the book/volume/case
-        Dim sTemp4 As String
-        Dim sTemp5 As String
-        Dim sTemp6 As String
-        Dim sTemp7 As String
+        Dim sDeptName As String    'Keeps track of the dept name
+        Dim sBook As String    'Keeps track of the book/volume/case
+        Dim sDestFolder As String
+        Dim sPage As String
         Dim sTemp8 As String
         Dim iTemp As Integer
         Dim dTemp As Date
@@ -346,8 +343,8 @@ Partial Public Class frmMain
         Dim sSourceAppPath As String
         Dim sDestAppPath As String
         Dim sDeptPath As String
-        Dim sAppName As String
-        Dim sRecType As String
+        Dim sInstrumentName As String
+        Dim sDocNumber As String
         Dim sLinkItemID As String
         Dim iPageNum As Integer
         Dim iImgCnt As Integer
@@ -355,19 +352,18 @@ Partial Public Class frmMain
         Dim sSearchPath As String
         Dim sDestFileName As String
         Dim sDestRelativePath As String
-        Dim sDestFullPath As String
         Dim sAnnPath As String
         Dim dTemp2 As Date
         Dim bFileExists As Boolean
-        Dim bAddingFile As Boolean
+        Dim bCopyFailed As Boolean
         Dim oAnnotations As New AXAnnotations
         Dim iAnnFileID As Integer
-        Dim iAnnObjID As Integer
+        Dim iObjectID As Integer
         Dim iAnnOneImage As Integer
         Dim sSchema As String
         Dim bRotateAnnotations As Boolean
         Dim bUseAnnIDs As Boolean
-        Dim iSearchAs As String
+        Dim iSearchAs As SearchOption
         Dim sSchemaPath As String
         Dim iAnnID As Integer
 
@@ -388,7 +384,7 @@ Partial Public Class frmMain
         cmdTemp2.Connection = conSrc
         cmdTemp.Connection = conDest
         cmdSrc.Connection = conSrc
-        cmdConnectSource.Connection = conDest
+        cmdEventLog.Connection = conDest
 
         'Gets the path to the new application
         sTemp = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
@@ -418,16 +414,16 @@ Partial Public Class frmMain
         rdrTemp = cmdTemp2.ExecuteReader
 
         While rdrTemp.Read
-            sRecType = rdrTemp.Item("DocNumber") & ""
+            sDocNumber = rdrTemp.Item("DocNumber") & ""
             iPageNum = rdrTemp.Item("pagenum")
-            iAnnObjID = rdrTemp.Item("objectid")
-            sAppName = cboInstruments.Text
+            iObjectID = rdrTemp.Item("objectid")
+            sInstrumentName = cboInstruments.Text
             iImgCnt = rdrTemp.Item("numobjects")
 
-            bAddingFile = False
-            iSearchAs = 0
+            bCopyFailed = False
+            iSearchAs = SearchOption.TopDirectoryOnly
             If chkSearchAll.Checked Then
-                iSearchAs = 1
+                iSearchAs = SearchOption.AllDirectories
             End If
 
             If bUseAnnIDs Then
@@ -438,65 +434,64 @@ Partial Public Class frmMain
                     iAnnID = 0
                 End If
             Else
-                iAnnID = iAnnObjID
+                iAnnID = iObjectID
             End If
 
             ' Same bucketing as in ConvertOtherImages: objectid 5000 is looked for under the
             ' pathid 5 root in subfolder \4.
-            sDestFullPath = sDeptPath & "\" & CType(Int(iAnnObjID / 1024), String)
+            sSearchPath = sDeptPath & "\" & CType(Int(iObjectID / 1024), String)
 
-            UpdateStatus("Converting images for doc " & sRecType, False)
-            If Directory.Exists(sDestFullPath) Then
+            UpdateStatus("Converting images for doc " & sDocNumber, False)
+            If Directory.Exists(sSearchPath) Then
                 Dim sFile As FileInfo
-                ' iSearchAs is passed as a SearchOption: 0 is TopDirectoryOnly and 1 is
-                ' AllDirectories, so "search all" also scans nested folders.
-                For Each sFile In (New DirectoryInfo(sDestFullPath)).GetFiles("*.bin", iSearchAs)
+                ' "Search all" also scans nested folders.
+                For Each sFile In (New DirectoryInfo(sSearchPath)).GetFiles("*.bin", iSearchAs)
                     sDestFileName = sFile.Name
                     If Val(sDestFileName) = rdrTemp.Item("objectid") Then
                         sDestFileName = sDestFileName.Substring(0, sDestFileName.LastIndexOf("."))
 
                         'Gets the doc id or creates a new doc if one doesn't exist
-                        iDocID = GetDocID(conDest, sRecType)
+                        iDocID = GetDocID(conDest, sDocNumber)
 
                         'This determines if a document id needs to be created.
                         If iDocID = 0 Then
 
-                            ' sTemp2 holds the department name that later becomes the top folder
+                            ' sDeptName holds the department name that later becomes the top folder
                             ' of the destination path.
-                            sTemp2 = cboDepartments.Text & ""
+                            sDeptName = cboDepartments.Text & ""
 
                             ' Text in txtDate that is not a date falls back to 1/1/1908, as in the
                             ' other conversions.
                             If IsDate(txtDate.Text) Then dTemp = DateValue(txtDate.Text) & "" Else dTemp = DateValue("1/1/1908")
 
                             If cboDepartments.Text <> "" Then
-                                iDeptID = GetDeptID(conDest, sTemp2)
+                                iDeptID = GetDeptID(conDest, sDeptName)
                             End If
 
-                            sTemp = "INSERT INTO Documents (DocNumber, DepartmentID, RecordDateTime, CreateDateTime) VALUES ('" & SqlSafe(sRecType) & "', " & _
+                            sTemp = "INSERT INTO Documents (DocNumber, DepartmentID, RecordDateTime, CreateDateTime) VALUES ('" & SqlSafe(sDocNumber) & "', " & _
                                     iDeptID & ", '" & dTemp & "', '" & Now.ToShortDateString & " " & Now.ToShortTimeString & "')"
                             cmdTemp.CommandText = sTemp
                             Try
                                 cmdTemp.ExecuteNonQuery()
 
                                 'Adds the instrument if it doesn't exist in the database.
-                                iDocID = GetDocID(conDest, sRecType)
-                                iInstrumentID = GetInstrumentID(conDest, sAppName)
+                                iDocID = GetDocID(conDest, sDocNumber)
+                                iInstrumentID = GetInstrumentID(conDest, sInstrumentName)
 
                                 If iInstrumentID = 0 Then
                                     sTemp = "INSERT INTO Instruments ([Name], [IsDocumentType], [Active], [CanRelease]) Values ('" & _
-                                             SqlSafe(sAppName) & "', " & 1 & ", " & 1 & ", " & 0 & ")"
+                                             SqlSafe(sInstrumentName) & "', " & 1 & ", " & 1 & ", " & 0 & ")"
                                     cmdTemp.CommandText = sTemp
                                     cmdTemp.ExecuteNonQuery()
 
-                                    iInstrumentID = GetInstrumentID(conDest, sAppName)
+                                    iInstrumentID = GetInstrumentID(conDest, sInstrumentName)
 
                                 End If
 
                                 ' This path has no book or page source, so DocInstruments gets
                                 ' empty Book and Page values.
-                                sTemp3 = ""
-                                sTemp7 = ""
+                                sBook = ""
+                                sPage = ""
 
                                 'Adds the event log entry
                                 sTemp = "INSERT INTO EventLog ([Title], [UserID], [EventDateTime], [Details], [ItemType], [ItemID], [Workstation]) VALUES ('Document Created', " & _
@@ -504,19 +499,19 @@ Partial Public Class frmMain
                                          "'Document was converted into Document Pro.', " & 2 & ", " & _
                                          iDocID & ", '" & GetMachineName() & "')"
 
-                                cmdConnectSource.CommandText = sTemp
-                                cmdConnectSource.ExecuteNonQuery()
+                                cmdEventLog.CommandText = sTemp
+                                cmdEventLog.ExecuteNonQuery()
 
                                 'Creates the document instrument
                                 sTemp = "INSERT INTO DocInstruments ([DocID], [InstrumentID], [Book], [Page], [IsPrimary]) VALUES (" & _
-                                          iDocID & ", " & iInstrumentID & ", '" & sTemp3 & "', '" & sTemp7 & "', " & 1 & ")"
+                                          iDocID & ", " & iInstrumentID & ", '" & sBook & "', '" & sPage & "', " & 1 & ")"
                                 cmdTemp.CommandText = sTemp
                                 cmdTemp.ExecuteNonQuery()
 
-                                WriteLogEntry("Document " & sRecType & " added for image " & sFile.Name)
+                                WriteLogEntry("Document " & sDocNumber & " added for image " & sFile.Name)
 
                             Catch ex As Exception
-                                WriteLogEntry("Could not complete document creation for document " & sRecType)
+                                WriteLogEntry("Could not complete document creation for document " & sDocNumber)
                                 ' The page is left where it is, with no Images row, for a document
                                 ' that could not be completed.
                                 Exit For
@@ -525,15 +520,13 @@ Partial Public Class frmMain
                             ' An existing document keeps its stored record date and department, so
                             ' its folder matches that of its earlier pages.
                             dTemp = DateValue(GetRecordDate(conDest, iDocID))
-                            sTemp2 = GetDeptName(conDest, iDocID)
+                            sDeptName = GetDeptName(conDest, iDocID)
                         End If
 
-                        sDestFileName = sRecType & "-" & iPageNum.ToString.PadLeft(4, "0"c) & ".tif"
-                        sTemp4 = sTemp2
-                        ' The folder is built as in ConvertOtherImages. sTemp5 is the relative
-                        ' path stored in Images, and sTemp6 is the absolute folder on disk.
-                        sTemp5 = sTemp4 & "\" & Format(dTemp, "yyyy\\MMM\\dd")
-                        sTemp6 = sDestAppPath & sTemp5
+                        sDestFileName = sDocNumber & "-" & iPageNum.ToString.PadLeft(4, "0"c) & ".tif"
+                        ' The folder is built as in ConvertOtherImages.
+                        sDestRelativePath = sDeptName & "\" & Format(dTemp, "yyyy\\MMM\\dd")
+                        sDestFolder = sDestAppPath & sDestRelativePath
 
                         ' Pages is set from numobjects once each time the document ID changes from
                         ' the previous matched row.
@@ -543,62 +536,62 @@ Partial Public Class frmMain
                             Try
                                 cmdTemp.ExecuteNonQuery()
                             Catch exVersion As Exception
-                                WriteLogEntry("Couldn't increment pages for " & sRecType)
+                                WriteLogEntry("Couldn't increment pages for " & sDocNumber)
                             End Try
 
                             iCurDocID = iDocID
                         End If
 
-                        If Not Directory.Exists(sTemp6) Then
-                            Directory.CreateDirectory(sTemp6)
+                        If Not Directory.Exists(sDestFolder) Then
+                            Directory.CreateDirectory(sDestFolder)
                         End If
 
                         'Moves the file into the archive
                         If File.Exists(sFile.FullName) Then
 
                             If radCopy.Checked Then
-                                If File.Exists(sTemp6 & "\" & sDestFileName) Then
+                                If File.Exists(sDestFolder & "\" & sDestFileName) Then
                                     Try
-                                        File.Copy(sFile.FullName, sTemp6 & "\" & sDestFileName, True)
+                                        File.Copy(sFile.FullName, sDestFolder & "\" & sDestFileName, True)
                                     Catch exMoveOverwrite As Exception
                                         WriteLogEntry("Overwriting file " & sDestFileName)
-                                        bAddingFile = True
+                                        bCopyFailed = True
                                     End Try
                                 Else
-                                    File.Copy(sFile.FullName, sTemp6 & "\" & sDestFileName, True)
+                                    File.Copy(sFile.FullName, sDestFolder & "\" & sDestFileName, True)
                                 End If
                             ElseIf radCopySkip.Checked Then
                                 Try
-                                    File.Copy(sFile.FullName, sTemp6 & "\" & sDestFileName)
+                                    File.Copy(sFile.FullName, sDestFolder & "\" & sDestFileName)
                                 Catch exMoveSkipIfExists As Exception
                                     WriteLogEntry(sDestFileName & " image file already exists")
-                                    bAddingFile = True
+                                    bCopyFailed = True
                                 End Try
                             Else
                                 Try
-                                    File.Move(sFile.FullName, sTemp6 & "\" & sDestFileName)
+                                    File.Move(sFile.FullName, sDestFolder & "\" & sDestFileName)
                                 Catch ex As Exception
                                     WriteLogEntry(sDestFileName & " image file already exists")
-                                    bAddingFile = True
+                                    bCopyFailed = True
                                 End Try
                             End If
 
                             'Moves the annotations into the archive
-                            If chkConvertAnnotations.Checked AndAlso Not bAddingFile Then
+                            If chkConvertAnnotations.Checked AndAlso Not bCopyFailed Then
                                 Try
-                                    oAnnotations.AddAnnotations(iAnnID, sTemp6 & "\" & sDestFileName, bRotateAnnotations)
+                                    oAnnotations.AddAnnotations(iAnnID, sDestFolder & "\" & sDestFileName, bRotateAnnotations)
                                 Catch exAnn As Exception
-                                    WriteLogEntry(sRecType & "> Error converting annotations: " & sFile.FullName)
+                                    WriteLogEntry(sDocNumber & "> Error converting annotations: " & sFile.FullName)
                                 End Try
                             End If
                         Else
-                            WriteLogEntry(sRecType & "> File not found: " & sFile.FullName)
+                            WriteLogEntry(sDocNumber & "> File not found: " & sFile.FullName)
                         End If
 
-                        If Not bAddingFile Then
+                        If Not bCopyFailed Then
                             'Inserts the image id
                             sTemp = "INSERT INTO Images ([DocID], [RelativePath], [FileName], [PageNumber]) VALUES (" & _
-                                    iDocID & ", '" & SqlSafe(sTemp5) & "', '" & SqlSafe(sDestFileName) & "', " & iPageNum & ")"
+                                    iDocID & ", '" & SqlSafe(sDestRelativePath) & "', '" & SqlSafe(sDestFileName) & "', " & iPageNum & ")"
                             cmdTemp.CommandText = sTemp
                             cmdTemp.ExecuteNonQuery()
                         Else
@@ -615,7 +608,7 @@ Partial Public Class frmMain
         cmdTemp.Dispose()
         cmdTemp2.Dispose()
         cmdSrc.Dispose()
-        cmdConnectSource.Dispose()
+        cmdEventLog.Dispose()
         rdrTemp.Close()
 
     End Sub
