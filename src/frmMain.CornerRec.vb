@@ -44,7 +44,7 @@ Partial Public Class frmMain
         Dim lImageID As Integer
 
         Dim lPage As Integer
-        Dim sDocNumber As String
+        Dim sDocNumberMask As String
         Dim sSec As String
         Dim sFileName As String
         Dim sDeptName As String = String.Empty
@@ -60,12 +60,12 @@ Partial Public Class frmMain
         Dim sDefaultArtifactsPath As String = String.Empty
         Dim sImageSource As String
         Dim sImageFilePath As String
-        Dim sPathBase As String
+        Dim sAnnPath As String
         Dim sImageDest As String
         Dim sFolder As String
-        Dim sNoteKey As String
+        Dim sDocNumber As String
         Dim sQuery As String
-        Dim lPages As Integer
+        Dim lObjectID As Integer
         Dim iImages As Integer
         Dim lXtenderDocID As Integer
         Dim sPageNum As String
@@ -86,7 +86,7 @@ Partial Public Class frmMain
             lAnnPath = 2
         End If
 
-        sDocNumber = txtDocNumber.Text & String.Empty
+        sDocNumberMask = txtDocNumber.Text & String.Empty
         cmdSrc.Connection = conSrc
         cmdSrc2.Connection = conSrc
         cmdSrc3.Connection = conSrc
@@ -118,7 +118,7 @@ Partial Public Class frmMain
         dr = cmdSrc.ExecuteReader()
         Do While dr.Read
             lXtenderDocID = CInt(Val(dr("docid") & ""))
-            sNoteKey = Trim(dr("field1") & "")
+            sDocNumber = Trim(dr("field1") & "")
             sFileNumber = ""
             sSec = CStr(dr("field2") & "")
             If Not String.IsNullOrEmpty(sSec) Then
@@ -144,23 +144,23 @@ Partial Public Class frmMain
             iImages = CInt(Val(dr("numobjects") & ""))
             ' Only the first 20 characters are kept, and the lookup uses that shortened key. Two
             ' source keys that share those 20 characters therefore map to the same document.
-            If sNoteKey.Length > 20 Then
-                WriteLogEntry("Truncating DocNumber for doc " & sNoteKey)
-                sNoteKey = sNoteKey.Substring(0, 20)
+            If sDocNumber.Length > 20 Then
+                WriteLogEntry("Truncating DocNumber for doc " & sDocNumber)
+                sDocNumber = sDocNumber.Substring(0, 20)
                 If sFileNumber.Length > 20 Then
                     sFileNumber = sFileNumber.Substring(0, 20)
                 End If
             End If
-            UpdateStatus("Converting data for doc " & sNoteKey, False)
+            UpdateStatus("Converting data for doc " & sDocNumber, False)
 
-            lDocID = GetDocID(condest, sNoteKey)
+            lDocID = GetDocID(condest, sDocNumber)
             lDocIDOld = lDocID
             If lDocID = 0 Then
-                sQuery = "INSERT INTO Documents (DocNumber, DepartmentID, Pages, RecordDateTime, FileNumber, CreateDateTime) VALUES ('" & SqlSafe(sNoteKey) & "', " & lDept & ", " & iImages & ", '" & sDocDate & "', '" & SqlSafe(sFileNumber) & "', '" & Now.ToShortDateString & " " & Now.ToShortTimeString & "')"
+                sQuery = "INSERT INTO Documents (DocNumber, DepartmentID, Pages, RecordDateTime, FileNumber, CreateDateTime) VALUES ('" & SqlSafe(sDocNumber) & "', " & lDept & ", " & iImages & ", '" & sDocDate & "', '" & SqlSafe(sFileNumber) & "', '" & Now.ToShortDateString & " " & Now.ToShortTimeString & "')"
                 cmdDest.CommandText = sQuery
                 cmdDest.ExecuteNonQuery()
                 ' The insert does not return the new ID, so it is read back by DocNumber.
-                lDocID = GetDocID(condest, sNoteKey)
+                lDocID = GetDocID(condest, sDocNumber)
 
                 lInstrumentID = GetInstrumentID(dtInstruments, sInstrument)
                 If lInstrumentID = 0 Then
@@ -202,7 +202,7 @@ Partial Public Class frmMain
                 cmdDest.ExecuteNonQuery()
 
             Else
-                WriteLogEntry("Document record exists for doc " & sNoteKey)
+                WriteLogEntry("Document record exists for doc " & sDocNumber)
             End If
             ' Pages are read in ObjectID order. This reader stays open on conSrc while dr is also
             ' open on it.
@@ -221,8 +221,8 @@ Partial Public Class frmMain
 
             sQuery = "SELECT path FROM xtender.ae_paths WHERE pathid = " & lAnnPath
             cmdSrc3.CommandText = sQuery
-            sPathBase = CStr(cmdSrc3.ExecuteScalar() & "\0")
-            myAnnotations.AnnotationsPath = sPathBase
+            sAnnPath = CStr(cmdSrc3.ExecuteScalar() & "\0")
+            myAnnotations.AnnotationsPath = sAnnPath
 
 
             dateDocDate = CDate(DateValue(sDocDate) & "")
@@ -234,15 +234,15 @@ Partial Public Class frmMain
             Do While dr2.Read
                 lPage = CInt(Val(dr2("pagenum") & ""))
                 sPageNum = lPage.ToString.PadLeft(4, "0")
-                lPages = CInt(Val(dr2("objectid") & ""))
+                lObjectID = CInt(Val(dr2("objectid") & ""))
                 bCopyFileFailed = False
                 ' Source files are grouped into subfolders of 1024 objects each. For example,
                 ' objectid 2500 is looked for in subfolder "2".
-                sImageSource = sImageFilePath & "\" & Int(lPages / 1024)
-                ' The destination name is the note key, a dash, the page number padded to four
-                ' digits, and ".tif". For example, page 3 gives "KEY-0003.tif".
-                sFileName = sNoteKey & "-" & lPage.ToString.PadLeft(4, "0") & ".tif"
-                UpdateStatus("Converting images for doc " & sNoteKey, False)
+                sImageSource = sImageFilePath & "\" & Int(lObjectID / 1024)
+                ' The destination name is the document number, a dash, the page number padded to
+                ' four digits, and ".tif". For example, page 3 gives "KEY-0003.tif".
+                sFileName = sDocNumber & "-" & lPage.ToString.PadLeft(4, "0") & ".tif"
+                UpdateStatus("Converting images for doc " & sDocNumber, False)
                 ' Loop thru files and find correct source file
                 If Directory.Exists(sImageSource) Then
                     Dim di As New IO.DirectoryInfo(sImageSource)
@@ -254,7 +254,7 @@ Partial Public Class frmMain
                         ' matches objectid 2500.
                         If Val(sFileName) = dr2("objectid") Then
                             sFileName = sFileName.Substring(0, sFileName.LastIndexOf("."))
-                            sFileName = sNoteKey & "-" & lPage.ToString.PadLeft(4, "0") & ".tif"
+                            sFileName = sDocNumber & "-" & lPage.ToString.PadLeft(4, "0") & ".tif"
                             sImageDest = sDefaultArtifactsPath & sFolder
                             If Not Directory.Exists(sImageDest) Then
                                 Directory.CreateDirectory(sImageDest)
@@ -293,24 +293,24 @@ Partial Public Class frmMain
                                     Try
                                         ' Annotations are converted for the objectid against the
                                         ' destination file, once the copy or move has placed it.
-                                        myAnnotations.AddAnnotations(lPages, sImageDest & "\" & sFileName, True)
+                                        myAnnotations.AddAnnotations(lObjectID, sImageDest & "\" & sFileName, True)
                                     Catch ex As Exception
-                                        WriteLogEntry(sNoteKey & "> Error converting annotations: " & fi.FullName)
+                                        WriteLogEntry(sDocNumber & "> Error converting annotations: " & fi.FullName)
                                     End Try
                                 End If
                             Else
-                                WriteLogEntry(sNoteKey & "> File not found: " & fi.FullName)
+                                WriteLogEntry(sDocNumber & "> File not found: " & fi.FullName)
                             End If
                             ' Only the first .bin file whose number matches is used.
                             Exit For
                         Else
                             ' The name is reset after each non-matching file, so the Images row
                             ' always receives the destination naming even when no file matched.
-                            sFileName = sNoteKey & "-" & lPage.ToString.PadLeft(4, "0") & ".tif"
+                            sFileName = sDocNumber & "-" & lPage.ToString.PadLeft(4, "0") & ".tif"
                         End If
                     Next
                 Else
-                    WriteLogEntry("File not found for doc " & sNoteKey)
+                    WriteLogEntry("File not found for doc " & sDocNumber)
 
                 End If
                 ' The Images row is added whether or not a source file was found or copied. Rows

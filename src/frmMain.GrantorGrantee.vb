@@ -4,19 +4,17 @@ Imports System.Data.OleDb
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
-    Private a As Date
-
     Public Sub ConvertGrantorGrantee(ByVal conSrc As OleDbConnection, ByVal condest As OleDbConnection)
         Dim cmd1 As New OleDbCommand
-        Dim cmdOption As New OleDbCommand
+        Dim cmdPages As New OleDbCommand
         Dim CMDFilePath As New OleDbCommand
         Dim cmd2 As New OleDbCommand
-        Dim drInstrument As OleDbDataReader, drPage As OleDbDataReader
+        Dim drDocs As OleDbDataReader, drPage As OleDbDataReader
         Dim bOverwriteError As Boolean
 
         Dim ann As New AXAnnotations
 
-        Dim dtNewFolder As String = ""
+        Dim sFileNumber As String = ""
         Dim sSQL As String = String.Empty
         Dim sImageFolder5 As String = String.Empty
         Dim sFile As String = String.Empty
@@ -67,7 +65,7 @@ Partial Public Class frmMain
         sDocNumSeed = txtDocNumber.Text & String.Empty
 
         cmd1.Connection = conSrc
-        cmdOption.Connection = conSrc
+        cmdPages.Connection = conSrc
         CMDFilePath.Connection = conSrc
         cmd2.Connection = condest
 
@@ -87,11 +85,11 @@ Partial Public Class frmMain
         End If
 
         'First handle the Documents
-        Dim sSQLImagePathBase As String = ""
+        Dim sImagePathBase As String = ""
 
         sSQL = "SELECT * FROM xtender." & sDTname
         cmd1.CommandText = sSQL
-        drInstrument = cmd1.ExecuteReader
+        drDocs = cmd1.ExecuteReader
 
         ' The number is required because it seeds the sequential numbering of every converted
         ' document.
@@ -99,9 +97,9 @@ Partial Public Class frmMain
 
             MessageBox.Show("Please enter a numeric value in the Document Number field")
             mWarning = True
-            drInstrument.Close()
+            drDocs.Close()
             cmd1.Dispose()
-            cmdOption.Dispose()
+            cmdPages.Dispose()
             CMDFilePath.Dispose()
             cmd2.Dispose()
             Exit Sub
@@ -117,23 +115,23 @@ Partial Public Class frmMain
         ' Val gives 0 for non-numeric text, so numbering would then start at 1.
         Dim lDocSeed As Integer = Val(sDocNumSeed & String.Empty)
 
-        Do While drInstrument.Read
-            lOldDocID = Val(drInstrument("docid") & "")
+        Do While drDocs.Read
+            lOldDocID = Val(drDocs("docid") & "")
             ' The seed is incremented before its first use, so a seed of 100 gives the first
             ' document "101". PadLeft sets a minimum width, so a seed of 5 gives "006".
             lDocSeed += 1
             sDocNumber = lDocSeed.ToString
             sDocNumber = sDocNumber.PadLeft(3, "0"c)
-            dtNewFolder = ""
-            strBook = drInstrument("field3") & ""
-            strPage = drInstrument("field2") & ""
+            sFileNumber = ""
+            strBook = drDocs("field3") & ""
+            strPage = drDocs("field2") & ""
             ' A blank department stores 0 as the department ID.
             If cboDepartments.Text <> "" Then
                 lDeptID = GetDeptID(condest, cboDepartments.Text)
             Else
                 lDeptID = 0
             End If
-            lPages = Val(drInstrument("numobjects") & "")
+            lPages = Val(drDocs("numobjects") & "")
             ' Caps the document number at 20 characters.
             If sDocNumber.Length > 20 Then
                 WriteLogEntry("Truncating DocNumber for doc " & sDocNumber)
@@ -149,7 +147,7 @@ Partial Public Class frmMain
             If lDocumentID = 0 Then
 
                 sSQL = "INSERT INTO Documents (DocNumber, DepartmentID, Pages, RecordDateTime, FileNumber, CreateDateTime)" & _
-                                " VALUES ('" & sDocNumber & "', " & lDeptID & ", " & lPages & ", '" & sRecordDate & "', '" & dtNewFolder & "', '" & Now.ToShortDateString & " " & Now.ToShortTimeString & "')"
+                                " VALUES ('" & sDocNumber & "', " & lDeptID & ", " & lPages & ", '" & sRecordDate & "', '" & sFileNumber & "', '" & Now.ToShortDateString & " " & Now.ToShortTimeString & "')"
 
                 cmd2.CommandText = sSQL
                 cmd2.ExecuteNonQuery()
@@ -201,8 +199,8 @@ Partial Public Class frmMain
 
             ' Pages are read in ObjectID order.
             sSQL = "SELECT * FROM xtender." & sDLname & " WHERE DocID = " & lOldDocID & " ORDER BY ObjectID"
-            cmdOption.CommandText = sSQL
-            drPage = cmdOption.ExecuteReader
+            cmdPages.CommandText = sSQL
+            drPage = cmdPages.ExecuteReader
 
 
             sSQL = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
@@ -217,7 +215,7 @@ Partial Public Class frmMain
             CMDFilePath.CommandText = sSQL
             ' Source images sit under the archive path for this path ID, then the instrument
             ' folder, then a fixed "0" level.
-            sSQLImagePathBase = CMDFilePath.ExecuteScalar & "\" & sInstrumentFolder & "\" & "0"
+            sImagePathBase = CMDFilePath.ExecuteScalar & "\" & sInstrumentFolder & "\" & "0"
 
             'Determine annotations path
             sSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & lAnnPathID
@@ -241,7 +239,7 @@ Partial Public Class frmMain
 
                 ' Source objects are grouped in subfolders of 1024 by object ID; Int floors the
                 ' quotient, so object 2050 is looked for under <base>\0\2.
-                sPathBase = sSQLImagePathBase & "\" & Int(lImageObjectID / 1024)
+                sPathBase = sImagePathBase & "\" & Int(lImageObjectID / 1024)
                 ' The target name is the document number plus a 4-digit page number, so page 3 of
                 ' document 101 is "101-0003.tif".
                 sFile = sDocNumber & "-" & lPageNumber.ToString.PadLeft(4, "0"c) & ".tif"
@@ -349,10 +347,10 @@ Partial Public Class frmMain
             Loop
             drPage.Close()
         Loop
-        drInstrument.Close()
+        drDocs.Close()
 
         cmd1.Dispose()
-        cmdOption.Dispose()
+        cmdPages.Dispose()
         CMDFilePath.Dispose()
         cmd2.Dispose()
 

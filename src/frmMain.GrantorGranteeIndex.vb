@@ -16,20 +16,20 @@ Partial Public Class frmMain
         Dim annconverter As New AXAnnotations
         Dim rdrSrcDocs, rdrSrcPages As OleDbDataReader
         Dim dtInstruments As DataTable
-        Dim iDeptID, iSrcObjectID, i_ID, iSrcPageNum, iCheckDoc As Integer
-        Dim iDestDocID, iDestInstrumentID, iObjectID, iCopyWarningAns As Integer
+        Dim iDeptID, iSrcDocID, iImageID, iSrcPageNum, iCheckDoc As Integer
+        Dim iDestDocID, iDestInstrumentID, iObjectID, iDeptInstrumentID As Integer
         Dim sDestPathRel, sDate, sSrcBook, sSrcPage, sSQL, sTractPath As String
         sSrcBook = String.Empty
         sSrcPage = String.Empty
         Dim bOverWriteFlag As Boolean
         Dim sDeptName, sInstrum, sDocNotes, sImagePathPhysical As String
-        Dim sImageFileName, sCurDocNumber, sQueryType, sDocInstruments As String
+        Dim sImageFileName, sCurDocNumber, sQueryType, sFileNumber As String
         Dim sPageNum, sDefDocNumber As String
-        Dim iSrcImagePath, iDestImagePath As Integer
-        Dim sDestPath1, sDestPath2, sSrcImagesPath As String
-        Dim fifImage As System.IO.FileInfo
+        Dim iSrcImagePath, iAnnPathID As Integer
+        Dim sAnnPath, sDestPath, sSrcImagesPath As String
+        Dim fiImage As System.IO.FileInfo
         Dim ex, ex1, ex2, ex3 As Exception
-        Dim dtToday2 As DateTime
+        Dim dtRecordDate As DateTime
         Dim dirImages As System.IO.DirectoryInfo
         Dim filImages() As System.IO.FileInfo
 
@@ -42,9 +42,9 @@ Partial Public Class frmMain
         End If
 
         If txtAnnPath.Text <> "" Then
-            iDestImagePath = Val(txtAnnPath.Text & "")
+            iAnnPathID = Val(txtAnnPath.Text & "")
         Else
-            iDestImagePath = 2 'Document Pro Production
+            iAnnPathID = 2 'Document Pro Production
         End If
 
         sDefDocNumber = txtDocNumber.Text & String.Empty
@@ -78,7 +78,7 @@ Partial Public Class frmMain
         Dim iObjects As Integer
         'assign the document values in to the match table structure
         While rdrSrcDocs.Read
-            iSrcObjectID = Val(rdrSrcDocs("docid") & "")
+            iSrcDocID = Val(rdrSrcDocs("docid") & "")
             sCurDocNumber = sDefDocNumber & String.Empty
 
             ' Fills the [field1] and [field2] tokens of the document number template. For example,
@@ -86,7 +86,7 @@ Partial Public Class frmMain
             sCurDocNumber = sCurDocNumber.Replace("[field1]", Trim(rdrSrcDocs("field1") & ""))
             sCurDocNumber = sCurDocNumber.Replace("[field2]", Trim(rdrSrcDocs("field2") & ""))
 
-            sDocInstruments = ""
+            sFileNumber = ""
             sSrcBook = rdrSrcDocs("field2") & ""
             sDocNotes = rdrSrcDocs("field1") & ""
             sSrcPage = String.Empty
@@ -117,7 +117,7 @@ Partial Public Class frmMain
             'if record does not exist then create new document record
             If iDestDocID = 0 Then
 
-                sSQL = "INSERT INTO Documents (DocNumber, DepartmentID, Pages, RecordDateTime, FileNumber, Notes, CreateDateTime) VALUES ('" & SqlSafe(sCurDocNumber) & "', " & iDeptID & ", " & iObjects & ", '" & sDate & "', '" & sDocInstruments & "', '" & SqlSafe(sDocNotes) & "', '" & Now.ToShortDateString & " " & Now.ToShortTimeString & "')"
+                sSQL = "INSERT INTO Documents (DocNumber, DepartmentID, Pages, RecordDateTime, FileNumber, Notes, CreateDateTime) VALUES ('" & SqlSafe(sCurDocNumber) & "', " & iDeptID & ", " & iObjects & ", '" & sDate & "', '" & sFileNumber & "', '" & SqlSafe(sDocNotes) & "', '" & Now.ToShortDateString & " " & Now.ToShortTimeString & "')"
 
                 cmdDestInsert.CommandText = sSQL
                 cmdDestInsert.ExecuteNonQuery()
@@ -155,10 +155,10 @@ Partial Public Class frmMain
                 cmdDestInsert.CommandText = sSQL
                 ' ExecuteScalar gives Nothing when no row matches. Assigned to an Integer that
                 ' becomes 0, which is what the test below checks for.
-                iCopyWarningAns = cmdDestInsert.ExecuteScalar
+                iDeptInstrumentID = cmdDestInsert.ExecuteScalar
 
                 'if the DepartmentID and the Instrument ID do not exist in the DeptInstruments Table then insert
-                If iCopyWarningAns = 0 Then
+                If iDeptInstrumentID = 0 Then
                     sSQL = "INSERT INTO DeptInstruments (DeptID, InstrumentID) VALUES (" & iDeptID & ", " & iDestInstrumentID & ")"
                     cmdDestInsert.CommandText = sSQL
                     cmdDestInsert.ExecuteNonQuery()
@@ -171,7 +171,7 @@ Partial Public Class frmMain
             End If
 
             'get the document pages
-            sQueryType = "SELECT * FROM xtender." & sDLname & " WHERE DocID = " & iSrcObjectID & " ORDER BY ObjectID"
+            sQueryType = "SELECT * FROM xtender." & sDLname & " WHERE DocID = " & iSrcDocID & " ORDER BY ObjectID"
             cmdSrcPages.CommandText = sQueryType
             rdrSrcPages = cmdSrcPages.ExecuteReader
 
@@ -191,17 +191,17 @@ Partial Public Class frmMain
             sTractPath = cmdSrcPaths.ExecuteScalar & "\TRACT\0"
 
             'get the source annotation image path
-            sSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iDestImagePath
+            sSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iAnnPathID
             cmdSrcPaths.CommandText = sSQL
-            sDestPath1 = cmdSrcPaths.ExecuteScalar & "\0"
-            annconverter.AnnotationsPath = sDestPath1
+            sAnnPath = cmdSrcPaths.ExecuteScalar & "\0"
+            annconverter.AnnotationsPath = sAnnPath
 
-            dtToday2 = DateValue(sDate) & ""
+            dtRecordDate = DateValue(sDate) & ""
 
             ' In Format a backslash escapes the next character, so "\\" gives a literal "\". For
             ' example, 1/1/1908 gives "1908\Jan\01", with the month name taken from the current
             ' culture.
-            sDestPathRel = sDeptName & "\" & Format(dtToday2, "yyyy\\MMM\\dd")
+            sDestPathRel = sDeptName & "\" & Format(dtRecordDate, "yyyy\\MMM\\dd")
 
             'create the destination image and annotation paths
             While rdrSrcPages.Read
@@ -225,9 +225,9 @@ Partial Public Class frmMain
                     ' Only .bin files directly in the folder are considered.
                     filImages = dirImages.GetFiles("*.bin", IO.SearchOption.TopDirectoryOnly)
 
-                    For Each fifImage In filImages
+                    For Each fiImage In filImages
 
-                        sImageFileName = fifImage.Name
+                        sImageFileName = fiImage.Name
                         ' Val reads the leading digits of the file name, so "3000.bin" matches
                         ' object 3000. Exit For then stops at the first match.
                         If Val(sImageFileName) = rdrSrcPages("objectid") Then
@@ -235,30 +235,30 @@ Partial Public Class frmMain
 
                             sImageFileName = sCurDocNumber & "-" & iSrcPageNum.ToString.PadLeft(4, "0") & ".tif"
 
-                            sDestPath2 = sImagePathPhysical & sDestPathRel
+                            sDestPath = sImagePathPhysical & sDestPathRel
 
-                            If Not (System.IO.Directory.Exists(sDestPath2)) Then
-                                System.IO.Directory.CreateDirectory(sDestPath2)
+                            If Not (System.IO.Directory.Exists(sDestPath)) Then
+                                System.IO.Directory.CreateDirectory(sDestPath)
                             End If
 
-                            If IO.File.Exists(fifImage.FullName) Then
+                            If IO.File.Exists(fiImage.FullName) Then
                                 ' radCopy overwrites, radCopySkip keeps an existing file and logs
                                 ' it, and any other choice moves the file, so on a rerun a moved
                                 ' source is no longer there.
                                 If radCopy.Checked = True Then
-                                    If IO.File.Exists(sDestPath2 & "\" & sImageFileName) Then
+                                    If IO.File.Exists(sDestPath & "\" & sImageFileName) Then
                                         Try
-                                            IO.File.Copy(fifImage.FullName, sDestPath2 & "\" & sImageFileName, True)
+                                            IO.File.Copy(fiImage.FullName, sDestPath & "\" & sImageFileName, True)
                                         Catch ex
                                             WriteLogEntry("Overwriting file " & sImageFileName)
                                             bOverWriteFlag = True
                                         End Try
                                     Else
-                                        IO.File.Copy(fifImage.FullName, sDestPath2 & "\" & sImageFileName, True)
+                                        IO.File.Copy(fiImage.FullName, sDestPath & "\" & sImageFileName, True)
                                     End If
                                 ElseIf radCopySkip.Checked = True Then
                                     Try
-                                        IO.File.Copy(fifImage.FullName, sDestPath2 & "\" & sImageFileName)
+                                        IO.File.Copy(fiImage.FullName, sDestPath & "\" & sImageFileName)
                                     Catch ex1
                                         WriteLogEntry(sImageFileName & " image file already exists")
                                         bOverWriteFlag = True
@@ -266,7 +266,7 @@ Partial Public Class frmMain
                                 Else
                                     'move the images
                                     Try
-                                        IO.File.Move(fifImage.FullName, sDestPath2 & "\" & sImageFileName)
+                                        IO.File.Move(fiImage.FullName, sDestPath & "\" & sImageFileName)
                                     Catch ex2
                                         WriteLogEntry(sImageFileName & " image file already exists")
                                         bOverWriteFlag = True
@@ -278,14 +278,14 @@ Partial Public Class frmMain
                                         ' Annotations are written onto the destination file, so
                                         ' this must come after a copy or move that placed it. A
                                         ' failure is logged and the page is still registered.
-                                        annconverter.AddAnnotations(iObjectID, sDestPath2 & "\" & sImageFileName, True)
+                                        annconverter.AddAnnotations(iObjectID, sDestPath & "\" & sImageFileName, True)
                                     Catch ex3
-                                        WriteLogEntry(sCurDocNumber & "> Error converting annotations: " & fifImage.FullName)
+                                        WriteLogEntry(sCurDocNumber & "> Error converting annotations: " & fiImage.FullName)
                                     End Try
                                 End If
 
                             Else
-                                WriteLogEntry(sCurDocNumber & "> File not found: " & fifImage.FullName)
+                                WriteLogEntry(sCurDocNumber & "> File not found: " & fiImage.FullName)
                             End If
 
                             Exit For
@@ -302,8 +302,8 @@ Partial Public Class frmMain
                 'write page entries into images table...............................................
                 'PAGEID  DocID   Title   Author   RelativePath  FileName     Description PageNumber Width  Height  CreateDate FileHash
                 'determine if an image record exists in the images destination table
-                i_ID = GetImageID(condest, iDestDocID, sImageFileName)
-                If i_ID = 0 Then
+                iImageID = GetImageID(condest, iDestDocID, sImageFileName)
+                If iImageID = 0 Then
                     ' OLE DB binds "?" markers by position, not by name, so the AddWithValue calls
                     ' must stay in the same order as the markers.
                     sSQL = "INSERT INTO Images ([DocID], [RelativePath], [FileName], [PageNumber]) VALUES (" & iDestDocID & ", ?, ?, " & iSrcPageNum & ")"
