@@ -22,7 +22,7 @@ Partial Public Class frmMain
         Dim dtadapt As New OleDbDataAdapter
         Dim drSrcDT, drSrcLs As OleDbDataReader
         Dim dt As New DataTable
-        Dim dtDepartments As DataTable
+        Dim dtInstruments As DataTable
         Dim aXAnnotations As New AXAnnotations
         Dim bSkipOverwrite As Boolean
         Dim sSQL As String
@@ -30,10 +30,10 @@ Partial Public Class frmMain
         Dim spage As String = String.Empty
         Dim CaseNumber As String = String.Empty
         Dim dtmDate As Date
-        Dim iLSDocID, iDestDocID, iDocID, iDeptID, iInstrumentID As Integer
-        Dim iDeptInstID, iPageNum, iObjectID, iImageID, iSrcPath, iDestPath, iNumObjects As Integer
-        Dim sSrcPath, sDocNumber, sInstrument, sDepartment, sFoldername, sDate, sMinor, sFile, sbook, spage2 As String
-        Dim sDestPath, sDestImgPath, sRelPath, sPathDATSL, sKey, sImgFile, sSrcFolder, sDestFolder As String
+        Dim iSrcDocID, iDestDocID, iDocID, iDeptID, iInstrumentID As Integer
+        Dim iDeptInstID, iPageNum, iObjectID, iImageID, iSrcPath, iAnnPathID, iNumObjects As Integer
+        Dim sSrcPath, sDocNumber, sInstrument, sDepartment, sFoldername, sDate, sMinor, sFileNumber, sbook, spage2 As String
+        Dim sDestPath, sAnnPath, sRelPath, sPathDATSL, sKey, sImgFile, sSrcFolder, sDestFolder As String
 
         If txtSrcImages.Text <> "" Then
             ' Val returns 0 for text without leading digits, so such input selects pathid 0, not
@@ -44,9 +44,9 @@ Partial Public Class frmMain
         End If
 
         If txtAnnPath.Text <> "" Then
-            iDestPath = Val(txtAnnPath.Text & "")
+            iAnnPathID = Val(txtAnnPath.Text & "")
         Else
-            iDestPath = 2
+            iAnnPathID = 2
         End If
 
         sDocFilter = txtDocNumber.Text & String.Empty
@@ -55,7 +55,7 @@ Partial Public Class frmMain
         PATHcmd.Connection = conSrc
         DESTcmd.Connection = condest
         sInstrument = cboInstruments.Text
-        dtDepartments = GetInstruments(condest)
+        dtInstruments = GetInstruments(condest)
         sFoldername = txtImageFolderName.Text & String.Empty
         If String.IsNullOrEmpty(sFoldername) Then
             sFoldername = "REAL"
@@ -70,7 +70,7 @@ Partial Public Class frmMain
         drSrcDT = SRCdtcmd.ExecuteReader
 
         While drSrcDT.Read
-            iLSDocID = Val(drSrcDT.Item("docid") & "")
+            iSrcDocID = Val(drSrcDT.Item("docid") & "")
             sDocNumber = Trim(drSrcDT.Item("field1") & String.Empty)
 
             sDate = txtDate.Text
@@ -88,7 +88,7 @@ Partial Public Class frmMain
                 sDate = DateValue("1/1/1908")
             End If
 
-            sFile = ""
+            sFileNumber = ""
             sbook = drSrcDT.Item("field3") & ""
             spage = drSrcDT.Item("field4") & ""
 
@@ -118,14 +118,14 @@ Partial Public Class frmMain
             'check if doc record exists
             If iDocID = 0 Then
                 'insert doc record
-                sSQL = "INSERT INTO Documents (DocNumber, DepartmentID, Pages, RecordDateTime, FileNumber, CreateDateTime) VALUES ('" & SqlSafe(sDocNumber) & "', " & iDeptID & ", " & iNumObjects & ", '" & sDate & "', '" & sFile & "', '" & Now.ToShortDateString & " " & Now.ToShortTimeString & "')"
+                sSQL = "INSERT INTO Documents (DocNumber, DepartmentID, Pages, RecordDateTime, FileNumber, CreateDateTime) VALUES ('" & SqlSafe(sDocNumber) & "', " & iDeptID & ", " & iNumObjects & ", '" & sDate & "', '" & sFileNumber & "', '" & Now.ToShortDateString & " " & Now.ToShortTimeString & "')"
                 DESTcmd.CommandText = sSQL
                 DESTcmd.ExecuteNonQuery()
                 ' The insert returns no key, so the new id is read back by document number.
                 iDestDocID = GetDocID(condest, sDocNumber)
 
                 'check if instrument exists
-                iInstrumentID = GetInstrumentID(dtDepartments, sInstrument)
+                iInstrumentID = GetInstrumentID(dtInstruments, sInstrument)
 
                 If iInstrumentID = 0 Then
                     'create instrument record
@@ -134,9 +134,9 @@ Partial Public Class frmMain
                     DESTcmd.ExecuteNonQuery()
                     ' The table is reloaded so the lookup can see the instrument that was just
                     ' inserted.
-                    dtDepartments.Clear()
-                    dtDepartments = GetInstruments(condest)
-                    iInstrumentID = GetInstrumentID(dtDepartments, sInstrument)
+                    dtInstruments.Clear()
+                    dtInstruments = GetInstruments(condest)
+                    iInstrumentID = GetInstrumentID(dtInstruments, sInstrument)
                 End If
 
                 'add event for creation
@@ -165,7 +165,7 @@ Partial Public Class frmMain
                 WriteLogEntry("Document record exists for doc " & sDocNumber)
             End If
 
-            sSQL = "SELECT * FROM xtender." & sDLname & " WHERE DocID = " & iLSDocID & " ORDER BY ObjectID"
+            sSQL = "SELECT * FROM xtender." & sDLname & " WHERE DocID = " & iSrcDocID & " ORDER BY ObjectID"
             SRClscmd.CommandText = sSQL
             drSrcLs = SRClscmd.ExecuteReader
 
@@ -179,9 +179,9 @@ Partial Public Class frmMain
             sSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iSrcPath
             PATHcmd.CommandText = sSQL
             sSrcPath = PATHcmd.ExecuteScalar & "\" & sFoldername & "\0"
-            sSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iDestPath
+            sSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iAnnPathID
             PATHcmd.CommandText = sSQL
-            sDestImgPath = PATHcmd.ExecuteScalar & "\0"
+            sAnnPath = PATHcmd.ExecuteScalar & "\0"
             dtmDate = DateValue(sDate) & ""
             ' The escaped backslashes are kept literally, so the date becomes three folder levels:
             ' year, abbreviated month name and two-digit day.

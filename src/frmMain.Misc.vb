@@ -16,7 +16,6 @@ Partial Public Class frmMain
         Dim recDocs As New OleDbCommand
         Dim recImages As New OleDbCommand
         Dim cmd As New OleDbCommand
-        Dim drInst As OleDbDataReader
         Dim drDocs As OleDbDataReader
         Dim drImages As OleDbDataReader
         Dim tblInstruments As DataTable
@@ -26,12 +25,12 @@ Partial Public Class frmMain
         Dim iExistingDocID As Integer
         Dim ImageID As Integer
         Dim DeptInstrumentID As Integer
-        Dim dInstDate As String
+        Dim sRecordDate As String
         Dim sImagePath As String = String.Empty
         Dim sImageName As String = String.Empty
         Dim sField1 As String = String.Empty
         Dim sField2 As String = String.Empty
-        Dim sLogEntry As String
+        Dim sFileNumber As String
         Dim sZoneName As String
 
 
@@ -42,7 +41,6 @@ Partial Public Class frmMain
         Dim iFolder1Index As String
         Dim sDocNumber As String
         Dim sDocNumberFormat As String = String.Empty
-        Dim sSrcImageFolderName As String 'Documents\Images path
         Dim sDestResourcePath As String = String.Empty 'Images dir path for document pro
         Dim sImageFolder As String ' Full path to save images for document pro
         Dim sRestult As String
@@ -82,9 +80,9 @@ Partial Public Class frmMain
         ' Any text that is not a date falls back to 1/1/1908. That date is then used both as
         ' RecordDateTime and for the image folder.
         If IsDate(txtDate.Text) Then
-            dInstDate = DateValue(txtDate.Text) 'Converts mm/dd/yy date to mm/dd/yy
+            sRecordDate = DateValue(txtDate.Text) 'Converts mm/dd/yy date to mm/dd/yy
         Else
-            dInstDate = DateValue("1/1/1908") 'Converts mm/dd/yy date to mm/dd/yy
+            sRecordDate = DateValue("1/1/1908") 'Converts mm/dd/yy date to mm/dd/yy
         End If
 
         'Sets the image folder name and allows the user to choose a destination folder name
@@ -98,25 +96,25 @@ Partial Public Class frmMain
 
         sSQLStr = "SELECT * FROM xtender." & sDTname
         recInst.CommandText = sSQLStr
-        drInst = recInst.ExecuteReader
-        Do While drInst.Read
-            iXtenderDocID = Val(drInst.Item("docid") & "")
+        drDocs = recInst.ExecuteReader
+        Do While drDocs.Read
+            iXtenderDocID = Val(drDocs.Item("docid") & "")
             sDocNumber = sDocNumberFormat & ""
 
 
             'Document Pro Document Number (generated string)
 
-            sDocNumber = sDocNumber.Replace("[field1]", Trim(drInst.Item("field1") & ""))
-            sDocNumber = sDocNumber.Replace("[field2]", Trim(drInst.Item("field2") & ""))
+            sDocNumber = sDocNumber.Replace("[field1]", Trim(drDocs.Item("field1") & ""))
+            sDocNumber = sDocNumber.Replace("[field2]", Trim(drDocs.Item("field2") & ""))
 
-            sLogEntry = ""
-            sField1 = drInst.Item("field1") & ""
-            sField2 = drInst.Item("field2") & ""
+            sFileNumber = ""
+            sField1 = drDocs.Item("field1") & ""
+            sField2 = drDocs.Item("field2") & ""
             ' DeptID is 0 when no department is chosen.
             If Not cboDepartments.Text = "" Then DeptID = GetDeptID(condest, cboDepartments.Text) Else DeptID = 0
             ' Pages comes from numobjects. The variable is reused for each page number in the
             ' image loop.
-            iPageNumber = Val(drInst.Item("numobjects") & "")
+            iPageNumber = Val(drDocs.Item("numobjects") & "")
 
             ' DocNumber is cut to 20 characters, and the full value is logged first. Two documents
             ' that differ only after character 20 therefore resolve to the same DocID.
@@ -132,8 +130,8 @@ Partial Public Class frmMain
             ' When the document already exists, the document, instrument and event rows are
             ' skipped, but its pages are still copied and linked to the existing DocID.
             If iExistingDocID = 0 Then
-                sSQLStr = "INSERT INTO Documents (DocNumber, DepartmentID, Pages, RecordDateTime, FileNumber, CreateDateTime) VALUES ('" & SqlSafe(sDocNumber) & "', " & DeptID & ", " & iPageNumber & ", '" & dInstDate & _
-                "', '" & sLogEntry & "', '" & Now.ToShortDateString & " " & Now.ToShortTimeString & "')"
+                sSQLStr = "INSERT INTO Documents (DocNumber, DepartmentID, Pages, RecordDateTime, FileNumber, CreateDateTime) VALUES ('" & SqlSafe(sDocNumber) & "', " & DeptID & ", " & iPageNumber & ", '" & sRecordDate & _
+                "', '" & sFileNumber & "', '" & Now.ToShortDateString & " " & Now.ToShortTimeString & "')"
                 cmd.CommandText = sSQLStr
                 cmd.ExecuteNonQuery()
 
@@ -179,7 +177,7 @@ Partial Public Class frmMain
             sSQLStr = "SELECT * FROM xtender." & sDLname & " WHERE DocID = " & iXtenderDocID & " ORDER BY ObjectID"
 
             recDocs.CommandText = sSQLStr
-            drDocs = recDocs.ExecuteReader
+            drImages = recDocs.ExecuteReader
 
             'Getting Destination Resource Path
             sSQLStr = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
@@ -205,17 +203,17 @@ Partial Public Class frmMain
             axConverter.AnnotationsPath = sAnnotationPath
 
             'Getting Existing Document Destination Path
-            dtRecordDate = CDate(DateValue(dInstDate) & "")
+            dtRecordDate = CDate(DateValue(sRecordDate) & "")
             ' The date folder is built from the single form date, so every document in the run
             ' shares one folder per department. With 3/5/2010 this gives "Dept\2010\Mar\05", and
             ' the month name follows the current culture.
             sDestRelativePath = sDeptName & "\" & Format(dtRecordDate, "yyyy\\MMM\\dd")
 
-            Do While drDocs.Read
+            Do While drImages.Read
 
-                iPageNumber = Val(drDocs.Item("pagenum") & "")
+                iPageNumber = Val(drImages.Item("pagenum") & "")
                 iFolder1Index = iPageNumber.ToString.PadLeft(4, "0")
-                iObjectID = Val(drDocs.Item("objectid") & "")
+                iObjectID = Val(drImages.Item("objectid") & "")
                 bOverwriteFile = False
                 ' Source objects are grouped 1024 to a subfolder by integer division, so object ID
                 ' 3000 is looked up in folder "2" (3000 / 1024 = 2.93).
@@ -230,35 +228,35 @@ Partial Public Class frmMain
                         sImageFileName = f.Name
                         ' Val reads only the leading number of the file name, so "3000.bin"
                         ' matches object ID 3000.
-                        If Val(sImageFileName) = drDocs.Item("objectid") Then
+                        If Val(sImageFileName) = drImages.Item("objectid") Then
                             sImageFileName = sImageFileName.Substring(0, sImageFileName.LastIndexOf("."))
                             sImageFileName = sDocNumber & "-" & iPageNumber.ToString.PadLeft(4, "0") & ".tif"
 
-                            sSrcImageFolderName = sDestResourcePath & sDestRelativePath 'Full path to existing images folder single
-                            If Not Directory.Exists(sSrcImageFolderName) Then
-                                Directory.CreateDirectory(sSrcImageFolderName)
+                            sDestFolder = sDestResourcePath & sDestRelativePath 'Full path to existing images folder single
+                            If Not Directory.Exists(sDestFolder) Then
+                                Directory.CreateDirectory(sDestFolder)
                             End If
 
                             If System.IO.File.Exists(f.FullName) Then
                                 If radCopy.Checked Then
                                     ' Copy mode overwrites an existing destination file. A failed
                                     ' overwrite is only logged and the page is still recorded.
-                                    If File.Exists(sSrcImageFolderName & "\" & sImageFileName) Then 'files need to be deleted or overwrtten on second run as these files haven't been moved. Destination folder files need to be tracked unlike the original destination tracking
+                                    If File.Exists(sDestFolder & "\" & sImageFileName) Then 'files need to be deleted or overwrtten on second run as these files haven't been moved. Destination folder files need to be tracked unlike the original destination tracking
                                         Try
-                                            File.Copy(f.FullName, sSrcImageFolderName & "\" & sImageFileName, True)
+                                            File.Copy(f.FullName, sDestFolder & "\" & sImageFileName, True)
                                         Catch ex As Exception
                                             WriteLogEntry("Overwriting file " & sImageFileName)
                                             bOverwriteFile = True
                                         End Try
                                     Else
-                                        File.Copy(f.FullName, sSrcImageFolderName & "\" & sImageFileName, True)
+                                        File.Copy(f.FullName, sDestFolder & "\" & sImageFileName, True)
                                     End If
                                 ElseIf radCopySkip.Checked Then
                                     Try
                                         ' Without the overwrite flag, File.Copy throws when the
                                         ' target exists, so any copy failure here is logged as an
                                         ' existing file.
-                                        File.Copy(f.FullName, sSrcImageFolderName & "\" & sImageFileName)
+                                        File.Copy(f.FullName, sDestFolder & "\" & sImageFileName)
                                     Catch ex As Exception
                                         WriteLogEntry(sImageFileName & " image file already exists")
                                         bOverwriteFile = True
@@ -267,7 +265,7 @@ Partial Public Class frmMain
                                     Try
                                         ' Move removes the source file, so a later run in any mode
                                         ' will not find it again.
-                                        File.Move(f.FullName, sSrcImageFolderName & "\" & sImageFileName)
+                                        File.Move(f.FullName, sDestFolder & "\" & sImageFileName)
                                     Catch ex As Exception
                                         WriteLogEntry(sImageFileName & " image file already exists")
                                         bOverwriteFile = True
@@ -277,7 +275,7 @@ Partial Public Class frmMain
                                     Try
                                         ' Annotations are written against the destination file, so
                                         ' this must follow a copy or move that placed it.
-                                        axConverter.AddAnnotations(iObjectID, sSrcImageFolderName & "\" & sImageFileName, True)
+                                        axConverter.AddAnnotations(iObjectID, sDestFolder & "\" & sImageFileName, True)
                                     Catch ex As Exception
                                         WriteLogEntry(sDocNumber & "> Error converting annotations: " & f.FullName)
                                     End Try
@@ -308,9 +306,9 @@ Partial Public Class frmMain
             Loop
             ' The page reader is closed before the next document is read, because the next
             ' document reopens it on the same command.
-            drDocs.Close()
+            drImages.Close()
         Loop
-        drInst.Close()
+        drDocs.Close()
 
         recInst.Dispose()
         recDocs.Dispose()

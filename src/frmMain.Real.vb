@@ -35,18 +35,18 @@ Partial Public Class frmMain
         Dim sDocNumber As String
         Dim sInstrument As String
         Dim sImageFolderName As String
-        Dim sFileImage As String
+        Dim sFileNumber As String
         Dim sFileName As String
-        Dim sAnnFolder As String
+        Dim sDestFolder As String
         Dim sOldAnnVal As String
         Dim iPageNum As Integer
         Dim Department_ID As Integer
         Dim iDeptInstrumentsID As Integer
         Dim iInstrumentID As Integer
         Dim bFileExists As Boolean
-        Dim iDocID As Integer
+        Dim iSrcDocID As Integer
         Dim iFoundDocID As Integer
-        Dim iInstrDocID As Integer
+        Dim iDestDocID As Integer
         Dim sRecordID As String = ""
         Dim iImageID As Integer
         Dim iObjectID As Integer
@@ -56,10 +56,10 @@ Partial Public Class frmMain
         Dim sPagenumber As String
         Dim sSRCpath As String
         Dim sAnnSrcPath As String
-        Dim sDestPath As String
+        Dim sSrcFolder As String
         Dim sImageRelativeFolder As String
         Dim sResourcePath As String
-        Dim dPicklistDate As String
+        Dim sRecordDate As String
         Dim sBook As String
         Dim sPage As String = ""
 
@@ -113,25 +113,25 @@ NextDoc:
         While drSrcDocs.Read
 
             ' A non-numeric docid becomes 0 and matches no page rows.
-            iDocID = CInt(Val(drSrcDocs.Item("docid") & ""))
+            iSrcDocID = CInt(Val(drSrcDocs.Item("docid") & ""))
             sDocNumber = Trim(drSrcDocs.Item("field1") & "")
-            dPicklistDate = CStr(drSrcDocs.Item("field2") & "")
-            If Not (String.IsNullOrEmpty(dPicklistDate)) Then
+            sRecordDate = CStr(drSrcDocs.Item("field2") & "")
+            If Not (String.IsNullOrEmpty(sRecordDate)) Then
                 ' Unparsable dates and years up to 1800 fall back to 1/1/1908, which also sets the
                 ' dated folder.
-                If IsDate(dPicklistDate) AndAlso Year(DateValue(dPicklistDate)) > 1800 Then
-                    dPicklistDate = DateValue(dPicklistDate).ToShortDateString
+                If IsDate(sRecordDate) AndAlso Year(DateValue(sRecordDate)) > 1800 Then
+                    sRecordDate = DateValue(sRecordDate).ToShortDateString
 
                 Else
-                    WriteLogEntry(sDocNumber & "> invalid record date " & dPicklistDate & ". Defaulting to 1/1/1908.")
-                    dPicklistDate = DateValue("1/1/1908")
+                    WriteLogEntry(sDocNumber & "> invalid record date " & sRecordDate & ". Defaulting to 1/1/1908.")
+                    sRecordDate = DateValue("1/1/1908")
                 End If
             Else
-                dPicklistDate = DateValue("1/1/1908")
+                sRecordDate = DateValue("1/1/1908")
             End If
 
             ' FileNumber is always written as an empty string.
-            sFileImage = ""
+            sFileNumber = ""
             sBook = CStr(drSrcDocs.Item("field3") & "")
             sPage = CStr(drSrcDocs.Item("field4") & "")
 
@@ -159,7 +159,7 @@ NextDoc:
             iFoundDocID = GetDocID(condest, sDocNumber)
             ' This defaults to the found key, so an existing document still receives its pages
             ' when all inserts are skipped.
-            iInstrDocID = iFoundDocID
+            iDestDocID = iFoundDocID
 
             ' Instrument, event and DocInstruments rows are written only for new documents.
             ' Existing ones get pages only.
@@ -176,8 +176,8 @@ NextDoc:
                            "VALUES ('" & SqlSafe(sDocNumber) & "', " & _
                                      Department_ID & ", " & _
                                      iPageCount & ", '" & _
-                                     dPicklistDate & "', '" & _
-                                     sFileImage & "', '" & _
+                                     sRecordDate & "', '" & _
+                                     sFileNumber & "', '" & _
                                      Now.ToShortDateString & " " & _
                                      Now.ToShortTimeString & "')"
 
@@ -185,7 +185,7 @@ NextDoc:
                 datacmdDest.ExecuteNonQuery()
 
                 'get primary key of the inserted document
-                iInstrDocID = GetDocID(condest, sDocNumber)
+                iDestDocID = GetDocID(condest, sDocNumber)
 
                 'look up primary key for instruments to be used in DocInstruments table
                 iInstrumentID = GetInstrumentID(InstrumentsTable, sInstrument)
@@ -234,7 +234,7 @@ NextDoc:
                                       Now.ToShortDateString & "', " & _
                                       "'Document was converted into Document Pro.', " & _
                                       2 & ", " & _
-                                      iInstrDocID & ", '" & _
+                                      iDestDocID & ", '" & _
                                       GetMachineName() & "')"
 
                 datacmdDest.CommandText = sCmdText
@@ -247,7 +247,7 @@ NextDoc:
                                         "[Book], " & _
                                         "[Page], " & _
                                         "[IsPrimary]) " & _
-                            "VALUES (" & iInstrDocID & ", " & _
+                            "VALUES (" & iDestDocID & ", " & _
                                          iInstrumentID & ", '" & _
                                          SqlSafe(sBook) & "', '" & _
                                          SqlSafe(sPage) & "', " & _
@@ -284,7 +284,7 @@ NextDoc:
 
 
             'get pages for document
-            sCmdText = "SELECT * FROM xtender." & sDLname & " WHERE DocID = " & iDocID & " ORDER BY ObjectID"
+            sCmdText = "SELECT * FROM xtender." & sDLname & " WHERE DocID = " & iSrcDocID & " ORDER BY ObjectID"
 
             ' Pages are read in ObjectID order. Page numbers come from each row, not from this
             ' order.
@@ -299,7 +299,7 @@ NextDoc:
 
             ' The department comes from the stored document, not from the combo, which matters for
             ' documents that already existed.
-            sDepartment = GetDeptName(condest, iInstrDocID)
+            sDepartment = GetDeptName(condest, iDestDocID)
 
             'get source images path
             sCmdText = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iEnteredSrcImagesPath
@@ -315,7 +315,7 @@ NextDoc:
             sAnnSrcPath = datacmdSrcMeta.ExecuteScalar & "\0"
             AnnManager.AnnotationsPath = sAnnSrcPath
 
-            StartDate = DateValue(dPicklistDate) & ""
+            StartDate = DateValue(sRecordDate) & ""
             ' "\\" in the format gives a literal backslash. A record date of 3/5/2021 gives
             ' Dept\2021\Mar\05, with the month abbreviated in the current culture.
             sImageRelativeFolder = sDepartment & "\" & Format(StartDate, "yyyy\\MMM\\dd")
@@ -332,8 +332,8 @@ ReadNextPage:
                 bFileExists = False
 
                 ' Objects sit in subfolders of 1024 each, so objectid 2500 gives Int(2.44) = 2 and
-                ' the folder sSRCpath\2. Despite its name, sDestPath is that source folder.
-                sDestPath = sSRCpath & "\" & Int(iObjectID / 1024)
+                ' the folder sSRCpath\2.
+                sSrcFolder = sSRCpath & "\" & Int(iObjectID / 1024)
 
 
                 ' This page name is what the Images row stores, even when no .bin matches or the
@@ -344,8 +344,8 @@ ReadNextPage:
 
                 ' When the object folder is missing, nothing is copied, but the Images row below
                 ' is still inserted.
-                If Directory.Exists(sDestPath) Then
-                    Dim dirPath As New DirectoryInfo(sDestPath)
+                If Directory.Exists(sSrcFolder) Then
+                    Dim dirPath As New DirectoryInfo(sSrcFolder)
                     Dim FoundedFile As FileInfo
 
                     Dim FoundedFiles() As FileInfo
@@ -372,33 +372,33 @@ ReadNextPage:
 
                             ' The dated folder is created before copying because File.Copy and
                             ' File.Move do not create directories.
-                            sAnnFolder = sResourcePath & sImageRelativeFolder
+                            sDestFolder = sResourcePath & sImageRelativeFolder
 
 
                             'tests for existence of relative dir and creates it if it's not there
-                            If Not Directory.Exists(sAnnFolder) Then
-                                Directory.CreateDirectory(sAnnFolder)
+                            If Not Directory.Exists(sDestFolder) Then
+                                Directory.CreateDirectory(sDestFolder)
                             End If
 
                             If File.Exists(FoundedFile.FullName) Then
                                 'copy/move image files from src to dest
                                 If radCopy.Checked Then
-                                    If File.Exists(sAnnFolder & "\" & sFileName) Then
+                                    If File.Exists(sDestFolder & "\" & sFileName) Then
                                         Try
-                                            File.Copy(FoundedFile.FullName, sAnnFolder & "\" & sFileName, True)
+                                            File.Copy(FoundedFile.FullName, sDestFolder & "\" & sFileName, True)
                                         Catch ex As Exception
                                             WriteLogEntry("Overwriting file " & sFileName)
                                             bFileExists = True
                                         End Try
                                     Else
-                                        File.Copy(FoundedFile.FullName, sAnnFolder & "\" & sFileName, True)
+                                        File.Copy(FoundedFile.FullName, sDestFolder & "\" & sFileName, True)
                                     End If
                                 ElseIf radCopySkip.Checked Then
                                     Try
                                         ' Without the overwrite flag, File.Copy throws when the
                                         ' target exists. Any failure here is logged and the page
                                         ' still gets its Images row.
-                                        File.Copy(FoundedFile.FullName, sAnnFolder & "\" & sFileName)
+                                        File.Copy(FoundedFile.FullName, sDestFolder & "\" & sFileName)
                                     Catch ex As Exception
                                         WriteLogEntry(sFileName & " image file already exists")
                                         bFileExists = True
@@ -408,7 +408,7 @@ ReadNextPage:
                                     Try
                                         ' A successful move removes the source .bin, so a later
                                         ' run will not find this page in the source folder.
-                                        File.Move(FoundedFile.FullName, sAnnFolder & "\" & sFileName)
+                                        File.Move(FoundedFile.FullName, sDestFolder & "\" & sFileName)
                                     Catch ex As Exception
                                         WriteLogEntry(sFileName & " image file already exists")
                                         bFileExists = True
@@ -420,7 +420,7 @@ ReadNextPage:
                                 ' move has placed it.
                                 If chkConvertAnnotations.Checked AndAlso Not bFileExists Then
                                     Try
-                                        AnnManager.AddAnnotations(iObjectID, sAnnFolder & "\" & sFileName, True)
+                                        AnnManager.AddAnnotations(iObjectID, sDestFolder & "\" & sFileName, True)
                                     Catch ex As Exception
                                         WriteLogEntry(sDocNumber & "> Error converting annotations: " & FoundedFile.FullName)
                                     End Try
@@ -442,7 +442,7 @@ ReadNextPage:
                 End If
 
                 'get primary key from Images table
-                iImageID = GetImageID(condest, iInstrDocID, sFileName)
+                iImageID = GetImageID(condest, iDestDocID, sFileName)
 
                 'test for existence of page.
                 If iImageID = 0 Then
@@ -453,7 +453,7 @@ ReadNextPage:
                                      "[RelativePath], " & _
                                      "[FileName], " & _
                                      "[PageNumber]) " & _
-                               "VALUES (" & iInstrDocID & ", '" & _
+                               "VALUES (" & iDestDocID & ", '" & _
                                           SqlSafe(sImageRelativeFolder) & "', '" & _
                                           SqlSafe(sFileName) & "', " & _
                                           iPageNum & ")"
