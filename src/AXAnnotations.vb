@@ -55,7 +55,7 @@ Public Class AXAnnotations
                 aView.Open(NewImage)
                 ' The font size scales with horizontal resolution. For example, 200 DPI gives 0.11
                 ' * 200 = 22.
-                Dim logica As Int32 = aView.Image.Resolution.X * 0.11
+                Dim fontSize As Int32 = aView.Image.Resolution.X * 0.11
 
                 ' Labels are added to the current layer, so an image without layers gets one
                 ' first.
@@ -77,12 +77,12 @@ Public Class AXAnnotations
                     End If
                     textlabel.AllowClickThrough = False
                     textlabel.Location = New PointF(ann.Left, ann.Top)
-                    textlabel.Font = New Atalasoft.Annotate.AnnotationFont("Arial", logica)
+                    textlabel.Font = New Atalasoft.Annotate.AnnotationFont("Arial", fontSize)
                     textlabel.Fill = New Atalasoft.Annotate.AnnotationBrush(Color.Silver)
                     textlabel.Text = ann.Content
                     ' The box is measured with the same Arial size as the label font and grown by
                     ' 1% so the text fits inside it.
-                    Using measureFont As New System.Drawing.Font("Arial", logica)
+                    Using measureFont As New System.Drawing.Font("Arial", fontSize)
                         sz = ann.GetTextSize(measureFont)
                     End Using
                     sz.Height *= 1.01

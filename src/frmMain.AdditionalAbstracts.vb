@@ -51,7 +51,7 @@ Partial Public Class frmMain
         Dim iDeptAbbrev As String
 
         Dim lPageNum As Integer
-        Dim lImageID As Integer
+        Dim lObjectID As Integer
 
 
         Dim aRow As DataRow
@@ -61,8 +61,8 @@ Partial Public Class frmMain
 
         Dim iSourcePath As Integer
         Dim iDestinationPath As Integer
-        Dim iPageNum As Integer
-        Dim iFileSize As Integer
+        Dim iSrcDocID As Integer
+        Dim iImageID As Integer
 
         Dim iImageCount As Integer = 0
         Dim iObjectCount As Integer
@@ -116,7 +116,7 @@ Partial Public Class frmMain
 
         Dim sebNum As String
 
-        Dim sFirstName As String
+        Dim sLastDocNumber As String
 
         Dim sBook As String
 
@@ -124,7 +124,7 @@ Partial Public Class frmMain
         Dim sPage As String = ""
 
         Dim sScannedBy As String
-        Dim sScanDate As Date
+        Dim dtRecordDate As Date
 
         Dim sScanTime As String
 
@@ -135,14 +135,14 @@ Partial Public Class frmMain
 
         Dim sBookType As String
 
-        Dim sLastName As String
+        Dim sAssessorNumber As String
         Dim sFlag As String
 
 
         Dim sIFolder As String
 
         Dim sFullName As String
-        Dim stAgencyName As String
+        Dim sInstrumentType As String
 
 
         Dim iNumPages As Integer
@@ -199,28 +199,26 @@ Partial Public Class frmMain
             sDocNumber = "" & sdrAddlAbstracts("field1")
             iDocID = GetDocID(conDest, sDocNumber)
 
-            stAgencyName = "" & sdrAddlAbstracts("field4")
+            sInstrumentType = "" & sdrAddlAbstracts("field4")
             sInstrumentName = "" & sdrAddlAbstracts("field2")
 
 
-            ' This holds the repository docid, not a page number; it selects the page objects
-            ' further down.
-            iPageNum = Val("" & sdrAddlAbstracts("docid"))
+            iSrcDocID = Val("" & sdrAddlAbstracts("docid"))
 
             iNumPages = Val("" & sdrAddlAbstracts("numobjects"))
 
-            sLastName = "" & sdrAddlAbstracts("field5")
+            sAssessorNumber = "" & sdrAddlAbstracts("field5")
             ' DateValue parses with the current culture. A null or unparseable field3 is taken as
             ' the earliest date, so the fallback below logs it and uses 1/1/1900.
-            If IsDate(sdrAddlAbstracts("field3")) Then sScanDate = DateValue(sdrAddlAbstracts("field3")) Else sScanDate = Date.MinValue
+            If IsDate(sdrAddlAbstracts("field3")) Then dtRecordDate = DateValue(sdrAddlAbstracts("field3")) Else dtRecordDate = Date.MinValue
 
-            If sScanDate.Year < 1800 Then
+            If dtRecordDate.Year < 1800 Then
                 ' DANGER
                 ' invalid date will prevent conversion
                 WriteLogEntry(sDocNumber _
-                  & "> invalid record date " & sScanDate _
+                  & "> invalid record date " & dtRecordDate _
                   & ". Defaulting to 1/1/1900.")
-                sScanDate = "1/1/1900"
+                dtRecordDate = "1/1/1900"
             End If
 
 
@@ -249,7 +247,7 @@ Partial Public Class frmMain
             sAgency = "" & cboDepartments.Text
 
             ' Pass Two
-            If sDocNumber <> sFirstName Then
+            If sDocNumber <> sLastDocNumber Then
 
                 ' get the new dept id
                 ' iDeptID = 0 means no department selected; import go to unindexed
@@ -286,7 +284,7 @@ Partial Public Class frmMain
                     sSQL = "INSERT INTO Documents ([DocNumber], [DepartmentID], " _
                      & "[RecordDateTime], [Pages], [CreateDateTime]) VALUES (" _
                      & "?, " & iDeptID & ", " _
-                     & "'" & sScanDate & "', " & iNumPages & ", '" _
+                     & "'" & dtRecordDate & "', " & iNumPages & ", '" _
                      & Now.ToShortDateString & " " & Now.ToShortTimeString & "')"
 
                     comDest.CommandText = sSQL
@@ -300,19 +298,19 @@ Partial Public Class frmMain
                     iDocID = GetDocID(conDest, sDocNumber)
 
                     ' CREATE NEW INSTRUMENT IF IT DOES NOT EXIST
-                    iInstrID = GetInstrumentID(conDest, stAgencyName)
+                    iInstrID = GetInstrumentID(conDest, sInstrumentType)
                     ' The instrument is looked up and created by field4 and stored active, as a
                     ' document type, and not releasable.
                     If iInstrID = 0 Then
                         sSQL = "INSERT INTO Instruments ([Name], [IsDocumentType], " _
                           & "[Active], [CanRelease]) VALUES ('" _
-                          & SqlSafe(stAgencyName) & "', " _
+                          & SqlSafe(sInstrumentType) & "', " _
                           & 1 & ", " & 1 & ", " & 0 & ")"
 
                         comDest.CommandText = sSQL
                         comDest.ExecuteNonQuery()
 
-                        iInstrID = GetInstrumentID(conDest, stAgencyName)
+                        iInstrID = GetInstrumentID(conDest, sInstrumentType)
 
                     End If
 
@@ -344,7 +342,7 @@ Partial Public Class frmMain
 
                 Else
                     ' warn accordingly
-                    If sFirstName <> sDocNumber Then _
+                    If sLastDocNumber <> sDocNumber Then _
                       WriteLogEntry(sDocNumber & "> duplicate doc number in dept " & iDeptID)
 
 
@@ -353,7 +351,7 @@ Partial Public Class frmMain
             End If
 
 
-            sFirstName = sDocNumber
+            sLastDocNumber = sDocNumber
 
             ' This also runs for later rows with the same doc number, which skipped creation
             ' above. Each one adds its own assessor and pages under the same iDocID. A doc number
@@ -362,10 +360,10 @@ Partial Public Class frmMain
 
                 ' we have a document record
                 ' write additional records
-                If Not "" & sLastName = "" Then
+                If Not "" & sAssessorNumber = "" Then
                     ' WRITE ASSESSOR
                     sSQL = "INSERT INTO AssessorNumbers ([DocID], [AssessorNumber], " _
-                      & "[FromReceipt]) VALUES (" & iDocID & ", '" & SqlSafe(sLastName) & "', " _
+                      & "[FromReceipt]) VALUES (" & iDocID & ", '" & SqlSafe(sAssessorNumber) & "', " _
                       & 0 & ")"
                     comDest.CommandText = sSQL
 
@@ -376,7 +374,7 @@ Partial Public Class frmMain
                 dtObjects.Clear()
 
                 sSQL = "SELECT pagenum, objectid FROM xtender." & sDLname _
-                  & " WHERE docid = " & iPageNum
+                  & " WHERE docid = " & iSrcDocID
 
                 cmdDest.CommandText = sSQL
 
@@ -407,16 +405,16 @@ Partial Public Class frmMain
                         ' Gives <department>\<four-digit year>\<abbreviated month>\<two-digit
                         ' day>. "\\" in the format string is an escaped literal backslash, and the
                         ' month name follows the current culture.
-                        sRelativePath = "" & iDeptName & "\" & Format(sScanDate, "yyyy\\MMM\\dd")
+                        sRelativePath = "" & iDeptName & "\" & Format(dtRecordDate, "yyyy\\MMM\\dd")
 
                         lPageNum = Val("" & aRow("pagenum"))
                         sBook = lPageNum.ToString.PadLeft(4, CChar("0"))
-                        lImageID = Val("" & aRow("objectid"))
+                        lObjectID = Val("" & aRow("objectid"))
                         bSkipped = False
 
                         ' Objects are bucketed 1024 per folder. Object id 5000 gives 5000 / 1024 =
                         ' 4.88, truncated to folder 4.
-                        sDestPath = sSourcePath & "\" & Int(lImageID / 1024)
+                        sDestPath = sSourcePath & "\" & Int(lObjectID / 1024)
 
 
                         ' The default target name is used if no matching .bin file is found, e.g.
@@ -434,7 +432,7 @@ Partial Public Class frmMain
 
                                 ' Val reads the leading digits, so "5000.bin" matches object id
                                 ' 5000. The scan stops at the first match.
-                                If Val(sFileName) = lImageID Then
+                                If Val(sFileName) = lObjectID Then
 
                                     sFileName = sFileName.Substring(0, sFileName.LastIndexOf("."))
 
@@ -514,10 +512,10 @@ Partial Public Class frmMain
 
                         ' The image row is checked and written whether or not the file was found
                         ' or copied. A non-zero result only logs and skips the insert.
-                        iFileSize = GetImageID(conDest, iDocID, sFileName)
+                        iImageID = GetImageID(conDest, iDocID, sFileName)
 
                         ' get the image id, will need below
-                        If iFileSize = 0 Then
+                        If iImageID = 0 Then
                             'write one image record
                             sSQL = "INSERT INTO Images ([DocID], [RelativePath], " _
                              & "[FileName], [PageNumber]) VALUES (" & iDocID & ", " _

@@ -26,27 +26,27 @@ Partial Public Class frmMain
         Dim DocCount, ret As Integer, iDeptID As Integer, iDocID As Integer, i As Integer
         Dim strInstNum, strDocNum, newdoc, newpath, destpath, newimage As String
         Dim lDocID As Integer, lImageID As Integer, lPages As Integer
-        Dim iImageID As Integer
+        Dim iObjectID As Integer
         Dim SrcID, DestID As Integer
         Dim sFilePath As String
         Dim bError As Boolean
         Dim strDept As String = "U.S. MILITARY"
         Dim newtitle As String
         Dim DeptPath As String
-        Dim iObjectID As Integer
+        Dim iSrcDocID As Integer
         Dim strSrc As String
         Dim strDest As String
         Dim iPage As Integer
         Dim strDocTitle As String
         Dim AXAnnotate As New AXAnnotations
         Dim strPath As String
-        Dim strADID As String
+        Dim strImagePath As String
         Dim strAnnPath As String
         Dim strInstrument As String
         Dim strBook As String
         Dim strPage As String
-        Dim iDeptInstrumentID As Integer
-        Dim sEmpty As String
+        Dim iInstrumentID As Integer
+        Dim sRecordDate As String
 
         SrcID = Val(txtSrcImages.Text & "")
         DestID = Val(txtAnnPath.Text & "")
@@ -64,9 +64,9 @@ Partial Public Class frmMain
 
 
         If IsDate(txtDate.Text) Then
-            sEmpty = DateValue(txtDate.Text)
+            sRecordDate = DateValue(txtDate.Text)
         Else
-            sEmpty = DateValue("1/1/1900")
+            sRecordDate = DateValue("1/1/1900")
         End If
 
 
@@ -92,7 +92,7 @@ Partial Public Class frmMain
             strDocNum = rsDD("field3") & ""
             strBook = rsDD("field4") & ""
             strPage = rsDD("field5") & ""
-            iObjectID = Val(rsDD("docid") & "")
+            iSrcDocID = Val(rsDD("docid") & "")
 
             'create doc num
             newdoc = "ML-" & strBook & "-" & strPage
@@ -121,7 +121,7 @@ Partial Public Class frmMain
 
 
                 sSQL = "INSERT INTO Documents (DocNumber, DepartmentID, Pages, RecordDateTime, CreateDateTime) " & _
-                "VALUES ('" & SqlSafe(newdoc) & "', " & iDeptID & ", " & DocCount & ", '" & sEmpty & "', '" & Now.ToShortDateString & " " & Now.ToShortTimeString & "')"
+                "VALUES ('" & SqlSafe(newdoc) & "', " & iDeptID & ", " & DocCount & ", '" & sRecordDate & "', '" & Now.ToShortDateString & " " & Now.ToShortTimeString & "')"
 
                 cmdDestTemp.CommandText = sSQL
                 cmdDestTemp.ExecuteNonQuery()
@@ -129,11 +129,11 @@ Partial Public Class frmMain
 
                 ' The new DocID is read back by DocNumber because the insert returns no key.
                 lDocID = GetDocID(condest, newdoc)
-                iDeptInstrumentID = GetInstrumentID(dt, strInstrument)
+                iInstrumentID = GetInstrumentID(dt, strInstrument)
 
                 ' An unknown instrument is inserted and the list is reloaded, so later records
                 ' with the same name find it without another insert.
-                If iDeptInstrumentID = 0 Then
+                If iInstrumentID = 0 Then
                     sSQL = "INSERT INTO Instruments ([Name], [IsDocumentType], [Active], [CanRelease]) Values ('" & SqlSafe(strInstrument) & "', " & 1 & ", " & 1 & ", " & 0 & ")"
 
                     cmdDestTemp.CommandText = sSQL
@@ -142,7 +142,7 @@ Partial Public Class frmMain
                     dt.Clear()
                     dt = GetInstruments(condest)
 
-                    iDeptInstrumentID = GetInstrumentID(dt, strInstrument)
+                    iInstrumentID = GetInstrumentID(dt, strInstrument)
 
                 End If
 
@@ -156,14 +156,14 @@ Partial Public Class frmMain
 
 
                 sSQL = "INSERT INTO DocInstruments ([DocID], [InstrumentID], [Book], [Page], [IsPrimary]) " & _
-                       "VALUES (" & lDocID & ", " & iDeptInstrumentID & ", '" & SqlSafe(strBook) & "', '" & SqlSafe(strPage) & "', " & 1 & ")"
+                       "VALUES (" & lDocID & ", " & iInstrumentID & ", '" & SqlSafe(strBook) & "', '" & SqlSafe(strPage) & "', " & 1 & ")"
 
 
                 cmdDestTemp.CommandText = sSQL
                 cmdDestTemp.ExecuteNonQuery()
 
 
-                sSQL = "SELECT DeptInstrumentID FROM DeptInstruments WHERE DeptID = " & iDeptID & " AND  InstrumentID = " & iDeptInstrumentID
+                sSQL = "SELECT DeptInstrumentID FROM DeptInstruments WHERE DeptID = " & iDeptID & " AND  InstrumentID = " & iInstrumentID
 
 
                 cmdDestTemp.CommandText = sSQL
@@ -172,7 +172,7 @@ Partial Public Class frmMain
                 ' ExecuteScalar returns Nothing when no row matches, and assigning that to an
                 ' Integer gives 0, which triggers the insert.
                 If ret = 0 Then
-                    sSQL = "INSERT INTO DeptInstruments (DeptID, InstrumentID) VALUES (" & iDeptID & ", " & iDeptInstrumentID & ")"
+                    sSQL = "INSERT INTO DeptInstruments (DeptID, InstrumentID) VALUES (" & iDeptID & ", " & iInstrumentID & ")"
                     cmdDestTemp.CommandText = sSQL
 
                     cmdDestTemp.ExecuteNonQuery()
@@ -211,7 +211,7 @@ Partial Public Class frmMain
 
             i = i + 1
             '------Images----
-            sSQL = "SELECT * FROM xtender." & sDLname & " WHERE docid = " & iObjectID & " ORDER BY objectid"
+            sSQL = "SELECT * FROM xtender." & sDLname & " WHERE docid = " & iSrcDocID & " ORDER BY objectid"
 
 
             conSrcTemp2.CommandText = sSQL
@@ -237,7 +237,7 @@ Partial Public Class frmMain
 
             conSrcTemp3.CommandText = sSQL
 
-            strADID = conSrcTemp3.ExecuteScalar & "\0"
+            strImagePath = conSrcTemp3.ExecuteScalar & "\0"
 
             'source path for annotations
             If txtAnnPath.Text = "" Then
@@ -253,7 +253,7 @@ Partial Public Class frmMain
 
             ' The date comes from the date box or falls back to 1/1/1900, so every page of every
             ' document in this run lands in the same dated folder.
-            indexdate = CDate(DateValue(sEmpty) & "")
+            indexdate = CDate(DateValue(sRecordDate) & "")
 
             ' In the format string each \\ gives one literal backslash, so 7 Mar 2015 becomes
             ' "2015\Mar\07" under the department folder.
@@ -263,12 +263,12 @@ Partial Public Class frmMain
 
                 iPage = Val(rsDI("pagenum") & "")
                 strPage = iPage.ToString.PadLeft(4, "0")
-                iImageID = Val(rsDI("objectid") & "")
+                iObjectID = Val(rsDI("objectid") & "")
                 bError = False
 
                 ' Source pages sit in folders of 1024 object ids each, so objectid 5000 gives
-                ' 5000/1024 = 4.88, Int gives 4, and the folder is strADID\4.
-                sFilePath = strADID & "\" & Int(iImageID / 1024)
+                ' 5000/1024 = 4.88, Int gives 4, and the folder is strImagePath\4.
+                sFilePath = strImagePath & "\" & Int(iObjectID / 1024)
                 newimage = newdoc & "-" & iPage.ToString.PadLeft(4, "0") & ".tif"
 
                 If Directory.Exists(sFilePath) Then
@@ -343,7 +343,7 @@ Partial Public Class frmMain
                                 ' the destination file after it is placed.
                                 If chkConvertAnnotations.Checked = True AndAlso Not bError Then
                                     Try
-                                        AXAnnotate.AddAnnotations(iImageID, destpath & "\" & newimage, True)
+                                        AXAnnotate.AddAnnotations(iObjectID, destpath & "\" & newimage, True)
                                     Catch ex As Exception
                                         WriteLogEntry(newdoc & "> Error converting annotations: " & filInfo.FullName)
                                     End Try

@@ -31,18 +31,18 @@ Partial Public Class frmMain
         Dim nPageNumber As Integer
         Dim nSrcObjectID As Integer
         Dim nSrcPathID As Integer
-        Dim nDestPathID As Integer
+        Dim nAnnPathID As Integer
         Dim sDestDeptName As String
         Dim nDestDocID As Integer
-        Dim nInstDoc As Integer
+        Dim nDeptInstrumentID As Integer
         Dim sDocNumber As String
         Dim sFileNumber As String
         Dim sSrcDocNumber As String
         Dim sSrcPage As String
-        Dim sDestPath As String
+        Dim sAnnPath As String
         Dim sDestImagePath As String
         Dim sDestImageFolder As String
-        Dim sDestFullpath As String
+        Dim sDestRelativePath As String
         Dim sImageName As String
         Dim sInstrument As String
         Dim sRecordDate As String
@@ -53,10 +53,10 @@ Partial Public Class frmMain
         Dim sImageFolderName As String
         Dim dtDirInfo As DirectoryInfo
         Dim dtFileInfo As FileInfo
-        Dim nPad As Integer
+        Dim nSortOrder As Integer
         Dim sBook As String = String.Empty
-        Dim sPubs As String = String.Empty
-        nPad = 1
+        Dim sPage As String = String.Empty
+        nSortOrder = 1
 
         ' Get the source folder name
         If Not txtSrcImages.Text = "" Then
@@ -67,12 +67,12 @@ Partial Public Class frmMain
             nSrcPathID = 1
         End If
 
-        ' Get the destination folder name
+        ' Get the annotation folder name
         If Not txtAnnPath.Text = "" Then
             ' Blank text uses path ID 2; the same Val parsing applies.
-            nDestPathID = Val(txtAnnPath.Text & "")
+            nAnnPathID = Val(txtAnnPath.Text & "")
         Else
-            nDestPathID = 2
+            nAnnPathID = 2
         End If
 
         ' assign the single document number
@@ -198,7 +198,7 @@ Partial Public Class frmMain
                 ' insert the document instrument record
                 sSQL = "INSERT INTO DocInstruments ([DocID], [InstrumentID], [Book], [Page], [IsPrimary]) VALUES (" _
                 & nDestDocID & ", " & nInstrumentID & ", '" _
-                & SqlSafe(sBook) & "', '" & SqlSafe(sPubs) & "', " & 1 & ")"
+                & SqlSafe(sBook) & "', '" & SqlSafe(sPage) & "', " & 1 & ")"
 
                 cmdExists.CommandText = sSQL
                 cmdExists.ExecuteNonQuery()
@@ -209,10 +209,10 @@ Partial Public Class frmMain
                 cmdExists.CommandText = sSQL
                 ' With no matching row ExecuteScalar returns Nothing, which converts to 0 and
                 ' triggers the insert below.
-                nInstDoc = cmdExists.ExecuteScalar
+                nDeptInstrumentID = cmdExists.ExecuteScalar
 
                 ' if no record exists then create the dept instrument record
-                If nInstDoc = 0 Then
+                If nDeptInstrumentID = 0 Then
                     ' insert the dept instrument record
                     sSQL = "INSERT INTO DeptInstruments (DeptID, InstrumentID) VALUES (" _
                     & nDestDepartmentID & ", " & nInstrumentID & ")"
@@ -224,7 +224,7 @@ Partial Public Class frmMain
                 ' Insert a party record
                 sSQL = "INSERT INTO Parties ([DocID], [PartyName], [PartyType], [SortOrder]) VALUES (" _
                 & CStr(nDestDocID) & ", '" & SqlSafe(sPartyName) & "', " _
-                & 1 & ", " & nPad & ")"
+                & 1 & ", " & nSortOrder & ")"
                 cmdExists.CommandText = sSQL
                 cmdExists.ExecuteNonQuery()
             Else
@@ -257,25 +257,25 @@ Partial Public Class frmMain
             ' Ends in "\0"; each object's bucket number is appended below.
             sSrcImagePath = cmdSrc3.ExecuteScalar & "\" & sImageFolderName & "\" & "0"
 
-            ' Get the destination folder path
-            sSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & nDestPathID
+            ' Get the annotation folder path
+            sSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & nAnnPathID
             cmdSrc3.CommandText = sSQL
-            sDestPath = cmdSrc3.ExecuteScalar & "\0"
-            axannt.AnnotationsPath = sDestPath
+            sAnnPath = cmdSrc3.ExecuteScalar & "\0"
+            axannt.AnnotationsPath = sAnnPath
 
             ' Determine the destination relative path
             dtRecord = DateValue(sRecordDate) & ""
 
             ' The escaped backslashes make year, abbreviated month name and day three nested
             ' folders under the department; the month name follows the current culture.
-            sDestFullpath = sDestDeptName & "\" & Format(dtRecord, "yyyy\\MMM\\dd")
+            sDestRelativePath = sDestDeptName & "\" & Format(dtRecord, "yyyy\\MMM\\dd")
 
             Do While drImages.Read
                 ' Assign the source information so we can build the source file name
                 nPageNumber = Val(drImages("pagenum") & "")
                 sSrcPage = nPageNumber.ToString.PadLeft(4, "0"c)
                 nSrcObjectID = Val(drImages("objectid") & "")
-                Dim blnExists As Boolean = False
+                Dim blnCopyFailed As Boolean = False
 
                 ' Assign path for where the images are located
                 sSrcObjectPath = sSrcImagePath & "\" & Int(nSrcObjectID / 1024)
@@ -303,7 +303,7 @@ Partial Public Class frmMain
                             sImageName = sSrcDocNumber & "-" _
                             & nPageNumber.ToString.PadLeft(4, "0"c) & ".tif"
 
-                            sDestImageFolder = sDestImagePath & sDestFullpath
+                            sDestImageFolder = sDestImagePath & sDestRelativePath
                             If Not Directory.Exists(sDestImageFolder) Then
                                 ' create the directory
                                 Directory.CreateDirectory(sDestImageFolder)
@@ -316,7 +316,7 @@ Partial Public Class frmMain
                                             File.Copy(dtFileInfo.FullName, sDestImageFolder & "\" & sImageName, True)
                                         Catch ex As Exception
                                             WriteLogEntry("Overwriting file " & sImageName)
-                                            blnExists = True
+                                            blnCopyFailed = True
                                         End Try
                                     Else
                                         File.Copy(dtFileInfo.FullName, sDestImageFolder & "\" & sImageName, True)
@@ -330,7 +330,7 @@ Partial Public Class frmMain
                                         File.Copy(dtFileInfo.FullName, sDestImageFolder & "\" & sImageName)
                                     Catch ex As Exception
                                         WriteLogEntry(sImageName & " image file already exists")
-                                        blnExists = True
+                                        blnCopyFailed = True
                                     End Try
 
                                 Else
@@ -341,12 +341,12 @@ Partial Public Class frmMain
                                         File.Move(dtFileInfo.FullName, sDestImageFolder & "\" & sImageName)
                                     Catch ex As Exception
                                         WriteLogEntry(sImageName & " image file already exists")
-                                        blnExists = True
+                                        blnCopyFailed = True
                                     End Try
                                 End If
                                 ' Runs on the destination path once the copy or move above has
                                 ' placed the file; failures are logged and do not stop the page.
-                                If chkConvertAnnotations.Checked AndAlso Not blnExists Then
+                                If chkConvertAnnotations.Checked AndAlso Not blnCopyFailed Then
                                     ' Convert annotations
                                     Try
                                         axannt.AddAnnotations(nSrcObjectID, sDestImageFolder & "\" & sImageName, True)
@@ -384,7 +384,7 @@ Partial Public Class frmMain
                     & nDestDocID & ", ?, ?, " & nPageNumber & ")"
                     cmdExists.CommandText = sSQL
                     cmdExists.Parameters.Clear()
-                    cmdExists.Parameters.AddWithValue("@RelativePath", sDestFullpath)
+                    cmdExists.Parameters.AddWithValue("@RelativePath", sDestRelativePath)
                     cmdExists.Parameters.AddWithValue("@FileName", sImageName)
                     cmdExists.ExecuteNonQuery()
                     cmdExists.Parameters.Clear()
